@@ -305,6 +305,14 @@ Namespace My
 
     Partial Friend Class MyApplication
 
+        Protected Overrides Sub OnCreateMainForm()
+            OpenProject(My.Application.Info.DirectoryPath)
+            Functions.Execute("AAyhBUwq4WQS0E333")
+            Functions.Execute("Ax18wlXTSEV8osezA")
+            Foxtable.Forms("登录").Open()
+            Me.MainForm = New MainForm
+        End Sub
+
     End Class
 
 
