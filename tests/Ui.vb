@@ -17,6 +17,10 @@ Public Module Ui
         For Each f In {"lawfirm.sql", "lawfirm.prj"}
             IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f), IO.Path.Combine(d, f))
         Next
+        IO.Directory.CreateDirectory(IO.Path.Combine(d, "Attachments"))
+        For Each f In IO.Directory.GetFiles(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Attachments"))
+            IO.File.Copy(f, IO.Path.Combine(d, "Attachments", IO.Path.GetFileName(f)))
+        Next
         For Each f As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList()
             f.Dispose()
         Next
@@ -24,6 +28,17 @@ Public Module Ui
         Ended = 0 : Shown.Clear() : Replies.Clear()
         EndProgram = Sub() Ended += 1
         Answer()
+        Dim main As New MainForm
+    End Sub
+
+    Public Function Open(name As String) As Foxtable.Form
+        Forms(name).Open()
+        Application.DoEvents()
+        Return Forms(name)
+    End Function
+
+    Public Sub Click(f As Foxtable.Form, button As String)
+        CType(f.Controls(button), Button).PerformClick()
     End Sub
 
     Public Function Sql(text As String) As Object

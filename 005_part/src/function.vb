@@ -299,6 +299,13 @@ Public Module UserCode
         End If
         Return s1 + Format(n, "00")
     End Function
+    Function checkreg(ByVal Args() As Object)
+        '本机已注册(有CheckRegistration读取的同一注册值)时返回"1",否则返回"0"
+        If ProjectConfig.GetConfigValue("reguser" & ComputerId, "") <> "" Then
+            Return "1"
+        End If
+        Return "0"
+    End Function
 End Module
 
 Namespace My

@@ -28,8 +28,8 @@ Namespace Foxtable.WinForm
         Friend Function Make(f As Form, name As String, type As String, src As String) As SWF.Control
             Dim c As SWF.Control
             Select Case type
-                Case "Button" : c = New SWF.Button With {.Text = name, .Width = 104}
-                Case "Label" : c = New SWF.Label With {.Text = name, .AutoSize = True}
+                Case "Button" : c = New SWF.Button With {.Text = If(src <> "", src, name), .Width = 104}
+                Case "Label" : c = New SWF.Label With {.Text = If(src <> "", src, name), .AutoSize = True}
                 Case "CheckBox" : c = New CheckBox With {.Text = name}
                 Case "ComboBox" : c = New ComboBox
                 Case "NumericComboBox" : c = New NumericComboBox
@@ -44,6 +44,13 @@ Namespace Foxtable.WinForm
                     c = g
                 Case Else : c = New TextBox
             End Select
+            ' The binding comes first, so a handler reads the value it has written to the row.
+            If Not {"Table", "Grid", "Button", "Label"}.Contains(type) AndAlso src.Contains(".") Then
+                Dim p = src.LastIndexOf("."c)
+                Dim prop = If(TypeOf c Is SWF.DateTimePicker, "Value", If(TypeOf c Is SWF.CheckBox, "Checked", "Text"))
+                Dim b = c.DataBindings.Add(prop, Tables(src.Substring(0, p)).BS, src.Substring(p + 1), True, SWF.DataSourceUpdateMode.OnPropertyChanged)
+                If prop = "Value" Then b.NullValue = Date.Today
+            End If
             Dim fire = Sub(ev As String) f.Fire(c.Name, ev, New ControlEventArgs(f, c))
             AddHandler c.Click, Sub() If TypeOf c Is SWF.Button Then fire("Click")
             AddHandler c.TextChanged, Sub() fire("TextChanged")
@@ -54,12 +61,6 @@ Namespace Foxtable.WinForm
                 Dim t = CType(c, SWF.TreeView)
                 AddHandler t.AfterSelect, Sub(s, e) f.Fire(c.Name, "AfterSelectNode", New TreeViewEventArgs(f, e.Node))
                 AddHandler t.NodeMouseClick, Sub(s, e) f.Fire(c.Name, "NodeMouseClick", New TreeViewEventArgs(f, e.Node))
-            End If
-            If type <> "Table" AndAlso type <> "Grid" AndAlso src.Contains(".") Then
-                Dim p = src.LastIndexOf("."c)
-                Dim prop = If(TypeOf c Is SWF.DateTimePicker, "Value", If(TypeOf c Is SWF.CheckBox, "Checked", "Text"))
-                Dim b = c.DataBindings.Add(prop, Tables(src.Substring(0, p)).BS, src.Substring(p + 1), True, SWF.DataSourceUpdateMode.OnPropertyChanged)
-                If prop = "Value" Then b.NullValue = Date.Today
             End If
             Return c
         End Function
@@ -104,6 +105,11 @@ Namespace Foxtable.WinForm
                 Items.Clear()
                 Items.AddRange(If(value, "").Split("|"c).Where(Function(s) s <> "").ToArray())
             End Set
+        End Property
+        Public Shadows ReadOnly Property SelectedValue As Object
+            Get
+                Return Text
+            End Get
         End Property
         Public Overridable Property Value As Object
             Get

@@ -297,13 +297,18 @@ Namespace Foxtable
         Friend Sub New(t As DataTable, r As SD.DataRow)
             Table = t : Base = r
         End Sub
+        ' A number counts the columns the host shows, not the "_" system columns (as Table.Cols does).
+        Private Function Column(col As Object) As SD.DataColumn
+            If TypeOf col Is String Then Return Base.Table.Columns(CStr(col))
+            Return Base.Table.Columns.Cast(Of SD.DataColumn).Where(Function(c) Not c.ColumnName.StartsWith("_")).ElementAt(CInt(col))
+        End Function
         Default Public Property Item(col As Object) As Object
             Get
-                Dim v = If(TypeOf col Is String, Base(CStr(col)), Base(CInt(col)))
+                Dim v = Base(Column(col))
                 Return If(IsDBNull(v), Nothing, v)
             End Get
             Set(value As Object)
-                Dim c = If(TypeOf col Is String, Base.Table.Columns(CStr(col)), Base.Table.Columns(CInt(col)))
+                Dim c = Column(col)
                 Base(c) = If(value Is Nothing OrElse (TypeOf value Is String AndAlso CStr(value) = "" AndAlso c.DataType IsNot GetType(String)), DBNull.Value, value)
             End Set
         End Property

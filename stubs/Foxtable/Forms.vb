@@ -107,7 +107,7 @@ Namespace Foxtable
 
         ' The window and its controls, laid out top to bottom in the definition's order.
         Private Sub Build()
-            Window = New SWF.Form With {.Text = Name, .Width = 820, .Height = 600, .AutoScroll = True, .StartPosition = SWF.FormStartPosition.CenterScreen}
+            Window = New SWF.Form With {.Text = Name, .AutoScroll = True, .StartPosition = SWF.FormStartPosition.CenterScreen}
             Ctls.Clear()
             Dim y = 8, x = 8
             For Each l In ProjectDef.Lines.Where(Function(d) d(0) = "control" AndAlso d(1) = Name)
@@ -125,6 +125,7 @@ Namespace Foxtable
                 Window.Controls.Add(c)
                 Ctls(l(2)) = c
             Next
+            Window.ClientSize = New Drawing.Size(Math.Min(800, Ctls.Values.Cast(Of SWF.Control).Select(Function(c) c.Right).DefaultIfEmpty(200).Max() + 8), Math.Min(560, y + 40))
             AddHandler Window.Load, Sub() Fire("(form)", "AfterLoad", New FormEventArgs(Me))
             AddHandler Window.FormClosing, Sub(s, e)
                                                Dim a As New FormEventArgs(Me)

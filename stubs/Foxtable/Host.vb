@@ -27,7 +27,8 @@ Namespace Foxtable
         ' What Syscmd.Project.Exit does: end the running program.
         Public EndProgram As Action = Sub() Environment.Exit(0)
 
-        ' Opens the project in a folder: its definition, and its database, made from lawfirm.sql when missing.
+        ' Opens the project in a folder: its definition, and its database, made from lawfirm.sql when
+        ' missing; the Reports folder (where Word reports are written) is made when missing.
         Public Sub OpenProject(folder As String)
             ProjectPath = IO.Path.GetFullPath(folder).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
             DataTables = New DataTableList : Tables = New TableList : Forms = New FormList : Connections = New ConnectionList
@@ -45,6 +46,7 @@ Namespace Foxtable
                     Next
                 End Using
             Next
+            IO.Directory.CreateDirectory(ProjectPath & "Reports")
             QQClient.Start()
         End Sub
 

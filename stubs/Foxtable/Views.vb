@@ -21,9 +21,10 @@ Namespace Foxtable
                 Return Base.Caption
             End Get
         End Property
+        ' The position among the table's Cols (the "_" system columns are not counted).
         Public ReadOnly Property Index As Integer
             Get
-                Return Base.Ordinal
+                Return Table.Cols.FindIndex(Function(c) c.Name = Name)
             End Get
         End Property
         Public Property Visible As Boolean
@@ -86,6 +87,7 @@ Namespace Foxtable
             End Get
             Set(value As DataTable)
                 Data = value
+                UserFilter = "" : BS.Filter = Nothing : BS.Sort = Nothing
                 BS.DataSource = New SD.DataView(value.Base)
                 ApplyFilter()
             End Set
