@@ -36,9 +36,7 @@ Public Class DataFunctions
     End Sub
 
     <Fact> Public Sub SchemaUpgradeAddsColumnsAndTablesOnce()
-        For Each s In {"drop table 工作流程模板", "drop table 模板明细", "alter table 案件信息 drop column 案由分类", "alter table 案件信息 drop column 案号", "alter table 案件信息 drop column 扩展1", "alter table 案件信息 drop column 扩展2", "alter table 案件信息 drop column 扩展3", "update [update] set updateflag='1'"}
-            Sql(s)
-        Next
+        Exec("drop table 工作流程模板", "drop table 模板明细", "alter table 案件信息 drop column 案由分类", "alter table 案件信息 drop column 案号", "alter table 案件信息 drop column 扩展1", "alter table 案件信息 drop column 扩展2", "alter table 案件信息 drop column 扩展3", "update [update] set updateflag='1'")
         Functions.Execute("AAyhBUwq4WQS0E333")
         Assert.Equal(1, Ended)
         Assert.Equal(0L, Sql("select count(扩展3) + count(案由分类) from 案件信息"))
@@ -49,9 +47,7 @@ Public Class DataFunctions
     End Sub
 
     <Fact> Public Sub TypeAddUpgradeCreatesMissingTables()
-        For Each s In {"drop table 工作流程模板", "drop table 模板明细", "update [update] set updateflag='1'"}
-            Sql(s)
-        Next
+        Exec("drop table 工作流程模板", "drop table 模板明细", "update [update] set updateflag='1'")
         Functions.Execute("Ax18wlXTSEV8osezA")
         Assert.Equal(1, Ended)
         Assert.Contains("模板明细", Connections("lawyer").GetTableNames())

@@ -37,8 +37,21 @@ Public Module Ui
         Return Forms(name)
     End Function
 
-    Public Sub Click(f As Foxtable.Form, button As String)
+    ' Clicks a button of a form; the replies answer the dialogs that it shows.
+    Public Sub Click(f As Foxtable.Form, button As String, ParamArray replies() As DialogResult)
+        Answer(replies)
         CType(f.Controls(button), Button).PerformClick()
+    End Sub
+
+    ' The text of the last dialog shown.
+    Public Function Last() As String
+        Return Shown.LastOrDefault()
+    End Function
+
+    Public Sub Exec(ParamArray statements() As String)
+        For Each s In statements
+            Sql(s)
+        Next
     End Sub
 
     Public Function Sql(text As String) As Object
