@@ -160,7 +160,7 @@ Namespace Foxtable.XLS
             Return New Style
         End Function
 
-        ' Dates become date cells (the column's format, else yyyy-MM-dd), numbers numbers, the rest text.
+        ' Dates become date cells (the column's format, else yyyy-MM-dd HH:mm:ss), numbers numbers, the rest text.
         Public Sub Save(file As String)
             Dim wb As New NPOI.HSSF.UserModel.HSSFWorkbook
             Dim styles As New Dictionary(Of String, NPOI.SS.UserModel.ICellStyle)
@@ -182,7 +182,7 @@ Namespace Foxtable.XLS
                     Dim fmt = If(Sheets(n).ColList.TryGetValue(c, col) AndAlso col.Style IsNot Nothing, col.Style.Format, Nothing)
                     If TypeOf v Is Date Then
                         cell.SetCellValue(CDate(v))
-                        fmt = If(fmt, "yyyy-MM-dd")
+                        fmt = If(fmt, "yyyy-MM-dd HH:mm:ss")
                     ElseIf TypeOf v Is Boolean Then
                         cell.SetCellValue(CBool(v))
                     ElseIf TypeOf v Is String OrElse TypeOf v Is Char Then
