@@ -261,6 +261,8 @@ Partial Public Module UserCode
         nd = trv.SelectedNode
         If nd IsNot Nothing Then
             If trv.SelectedNode.Level > 0 Then
+                Forms("更改用户").Text = "更改用户-" & nd.Text
+                Forms("更改用户").Controls("TextBox1").Text = nd.ParentNode.Text
                 Forms("更改用户").Open()
             End If
         Else

@@ -251,6 +251,7 @@ Namespace Foxtable.WinForm
         Friend Sub Show(f As Form, t As Table)
             View = t
             Width = 780 : Height = 200
+            AllowUserToAddRows = False ' rows are added by the code's AddNew; no blank row to fall into
             DataSource = t.BS
             AddHandler t.Layout, AddressOf Hide
             AddHandler DataBindingComplete, AddressOf Hide
