@@ -30,7 +30,7 @@ Partial Public Module UserCode
         If Forms("律师收支记账").Opened Or Forms("律师开票").Opened Then
             Dim sfilter As String
             Dim r As Row
-            r = Tables("律师信息.律师个人户").Current
+            r = Tables("律师信息").Current
             sfilter = "主办律师 = '" & r.Item("律师编号") & "' and 结算状态='未结算'"
 
             DataTables("案件视图").LoadFilter = sfilter

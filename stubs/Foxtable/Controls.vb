@@ -48,8 +48,17 @@ Namespace Foxtable.WinForm
             If Not {"Table", "Grid", "Button", "Label"}.Contains(type) AndAlso src.Contains(".") Then
                 Dim p = src.LastIndexOf("."c)
                 Dim prop = If(TypeOf c Is SWF.DateTimePicker, "Value", If(TypeOf c Is SWF.CheckBox, "Checked", "Text"))
-                Dim b = c.DataBindings.Add(prop, Tables(src.Substring(0, p)).BS, src.Substring(p + 1), True, SWF.DataSourceUpdateMode.OnPropertyChanged)
+                Dim t = Tables(src.Substring(0, p)), col = src.Substring(p + 1)
+                Dim b = c.DataBindings.Add(prop, t.BS, col, True, SWF.DataSourceUpdateMode.Never)
                 If prop = "Value" Then b.NullValue = Date.Today
+                ' Only a changed value is written (at once): the value shown from the row leaves the row
+                ' unchanged; a value that the code puts into the row is shown.
+                Dim write As EventHandler = Sub()
+                                                If t.Current IsNot Nothing AndAlso Convert.ToString(If(t.Current(col), b.NullValue)) <> Convert.ToString(CallByName(c, prop, CallType.Get)) Then b.WriteValue() : t.BS.EndEdit()
+                                            End Sub
+                AddHandler t.BS.ListChanged, Sub(s, e) If e.ListChangedType = ComponentModel.ListChangedType.ItemChanged AndAlso Not c.Focused Then b.ReadValue()
+                AddHandler c.TextChanged, write
+                If prop = "Value" Then AddHandler CType(c, SWF.DateTimePicker).ValueChanged, write
             End If
             Dim fire = Sub(ev As String) f.Fire(c.Name, ev, New ControlEventArgs(f, c))
             AddHandler c.Click, Sub() If TypeOf c Is SWF.Button Then fire("Click")
@@ -251,6 +260,7 @@ Namespace Foxtable.WinForm
         Friend Sub Show(f As Form, t As Table)
             View = t
             Width = 780 : Height = 200
+            AllowUserToAddRows = False ' rows are added by the code (AddNew), not by a placeholder row
             DataSource = t.BS
             AddHandler t.Layout, AddressOf Hide
             AddHandler DataBindingComplete, AddressOf Hide

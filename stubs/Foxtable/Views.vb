@@ -74,6 +74,8 @@ Namespace Foxtable
             Name = n : Parent = p : ParentCol = pc : ChildCol = cc
             DataSource = d
             If p IsNot Nothing Then AddHandler p.BS.CurrentChanged, Sub() ApplyFilter()
+            ' The parent's key may change in its current row.
+            If p IsNot Nothing Then AddHandler p.BS.ListChanged, Sub(s, e) If e.ListChangedType = System.ComponentModel.ListChangedType.ItemChanged Then ApplyFilter()
         End Sub
 
         Friend Sub OnLayout()
@@ -100,7 +102,7 @@ Namespace Foxtable
                 Dim rel = If(pr Is Nothing OrElse pr(ParentCol) Is Nothing, "1=0", "[" & ChildCol & "]=" & Literal(pr(ParentCol)))
                 f = If(f = "", rel, rel & " and (" & f & ")")
             End If
-            BS.Filter = f
+            If f <> BS.Filter Then BS.Filter = f
         End Sub
 
         Private Shared Function Literal(v As Object) As String
