@@ -249,16 +249,16 @@ Namespace Foxtable.WinForm
         Inherits SWF.DataGridView
         Friend View As Table
         Friend Sub Show(f As Form, t As Table)
-            View = t
-            Width = 780 : Height = 200
+            View = t : t.ShownIn = Me
+            Width = 780 : Height = 200 : AllowUserToAddRows = False
             DataSource = t.BS
             AddHandler t.Layout, AddressOf Hide
             AddHandler DataBindingComplete, AddressOf Hide
             AddHandler Enter, Sub() Foxtable.Grid.Active = Me
             If f Is Nothing Then Return
-            AddHandler CellDoubleClick, Sub(s, e) f.Fire(Name, "DoubleClick", New RowColEventArgs(f, View, e.RowIndex, e.ColumnIndex))
+            AddHandler CellDoubleClick, Sub(s, e) f.Fire(Name, "DoubleClick", New RowColEventArgs(f, View, e.RowIndex, ColIndex(e.ColumnIndex)))
             AddHandler CellBeginEdit, Sub(s, e)
-                                          Dim a As New RowColEventArgs(f, View, e.RowIndex, e.ColumnIndex)
+                                          Dim a As New RowColEventArgs(f, View, e.RowIndex, ColIndex(e.ColumnIndex))
                                           f.Fire(Name, "PrepareEdit", a)
                                           e.Cancel = a.Cancel
                                       End Sub
@@ -266,12 +266,16 @@ Namespace Foxtable.WinForm
             AddHandler t.BS.CurrentChanged, changed
             AddHandler Disposed, Sub() RemoveHandler t.BS.CurrentChanged, changed
             AddHandler CellFormatting, Sub(s, e)
-                                           Dim a As New DrawCellEventArgs(f, View, e.RowIndex, e.ColumnIndex)
+                                           Dim a As New DrawCellEventArgs(f, View, e.RowIndex, ColIndex(e.ColumnIndex))
                                            f.Fire(Name, "DrawCell", a)
                                            Dim st = ProjectDef.Lines.FirstOrDefault(Function(l) l(0) = "style" AndAlso l(1) = a.Style)
                                            If st IsNot Nothing Then e.CellStyle.BackColor = Drawing.Color.FromName(st(2))
                                        End Sub
         End Sub
+        ' A grid column's place among the view's Cols (the grid also holds the hidden "_" columns).
+        Private Function ColIndex(i As Integer) As Integer
+            Return If(i < 0, i, View.Cols.FindIndex(Function(c) c.Name = Columns(i).DataPropertyName))
+        End Function
         Private Shadows Sub Hide()
             For Each c As SWF.DataGridViewColumn In Columns
                 c.Visible = Not View.Hidden.Contains(c.DataPropertyName) AndAlso Not c.DataPropertyName.StartsWith("_")

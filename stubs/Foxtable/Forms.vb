@@ -226,9 +226,12 @@ Namespace Foxtable
         Friend Shared Active As SWF.DataGridView
         Friend Shared Sub MoveColumn(d As Integer)
             If Active Is Nothing OrElse Active.CurrentCell Is Nothing Then Return
-            Dim c = Active.Columns(Active.CurrentCell.ColumnIndex)
-            Dim o = Active.Columns.Cast(Of SWF.DataGridViewColumn).FirstOrDefault(Function(x) x.DisplayIndex = c.DisplayIndex + d)
-            If o IsNot Nothing Then o.DisplayIndex = c.DisplayIndex : c.DisplayIndex += d
+            Dim cs = Active.Columns.Cast(Of SWF.DataGridViewColumn).OrderBy(Function(x) x.DisplayIndex).ToList()
+            Dim i = cs.IndexOf(Active.Columns(Active.CurrentCell.ColumnIndex))
+            If i + d < 0 OrElse i + d >= cs.Count Then Return
+            cs.Reverse(Math.Min(i, i + d), 2)
+            ' Mono re-sorts the columns by DisplayIndex after each change: one set past the end goes last.
+            For Each c In cs : c.DisplayIndex = cs.Count : Next
         End Sub
     End Class
 

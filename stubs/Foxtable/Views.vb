@@ -66,6 +66,7 @@ Namespace Foxtable
         Friend Data As DataTable
         Friend ReadOnly BS As New BindingSource
         Friend ReadOnly Hidden As New HashSet(Of String)
+        Friend ShownIn As WinForm.Grid
         Friend Event Layout()
         Private ReadOnly Parent As Table, ParentCol, ChildCol As String
         Private UserFilter As String = ""
@@ -74,6 +75,8 @@ Namespace Foxtable
             Name = n : Parent = p : ParentCol = pc : ChildCol = cc
             DataSource = d
             If p IsNot Nothing Then AddHandler p.BS.CurrentChanged, Sub() ApplyFilter()
+            ' Mono's BindingSource moves onto the first row added to an empty list without CurrentChanged.
+            If p IsNot Nothing Then AddHandler p.BS.ListChanged, Sub(s, e) If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then ApplyFilter()
         End Sub
 
         Friend Sub OnLayout()
@@ -189,6 +192,7 @@ Namespace Foxtable
 
         ' "name|width|name|width…" of the visible columns, as the grid shows them.
         Public Function GetColVisibleWidth() As String
+            If ShownIn IsNot Nothing AndAlso Not ShownIn.IsDisposed Then Return String.Join("|", ShownIn.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).OrderBy(Function(c) c.DisplayIndex).Select(Function(c) c.DataPropertyName & "|" & c.Width))
             Return String.Join("|", Cols.Where(Function(c) c.Visible).Select(Function(c) c.Name & "|100"))
         End Function
     End Class
