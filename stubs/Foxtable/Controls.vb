@@ -33,7 +33,7 @@ Namespace Foxtable.WinForm
                 Case "CheckBox" : c = New CheckBox With {.Text = name}
                 Case "ComboBox" : c = New ComboBox
                 Case "NumericComboBox" : c = New NumericComboBox
-                Case "DateTimePicker" : c = New DateTimePicker
+                Case "DateTimePicker" : c = New DateTimePicker With {.Format = SWF.DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd"}
                 Case "DropDownBox" : c = New DropDownBox With {.Form = src}
                 Case "TreeView" : c = New TreeView With {.Width = 300, .Height = 220}
                 Case "Chart" : c = New Chart

@@ -120,12 +120,17 @@ Namespace Foxtable
                 Else
                     If x > 8 Then y += 34
                     c.Location = New Drawing.Point(8, y)
+                    ' A bound box shows its column's name to its left.
+                    If c.DataBindings.Count > 0 Then
+                        Window.Controls.Add(New SWF.Label With {.Text = c.DataBindings(0).BindingMemberInfo.BindingField, .Location = c.Location + New Drawing.Size(0, 4), .AutoSize = True})
+                        c.Left = 100
+                    End If
                     y += c.Height + 6 : x = 8
                 End If
                 Window.Controls.Add(c)
                 Ctls(l(2)) = c
             Next
-            Window.ClientSize = New Drawing.Size(Math.Min(800, Ctls.Values.Cast(Of SWF.Control).Select(Function(c) c.Right).DefaultIfEmpty(200).Max() + 8), Math.Min(560, y + 40))
+            Window.ClientSize = New Drawing.Size(Math.Min(800, Ctls.Values.Cast(Of SWF.Control).Select(Function(c) c.Right).DefaultIfEmpty(200).Max() + 8) + 20, Math.Min(560, y + 40))
             AddHandler Window.Load, Sub() Fire("(form)", "AfterLoad", New FormEventArgs(Me))
             AddHandler Window.FormClosing, Sub(s, e)
                                                Dim a As New FormEventArgs(Me)
