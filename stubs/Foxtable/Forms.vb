@@ -120,9 +120,10 @@ Namespace Foxtable
                 Else
                     If x > 8 Then y += 34
                     c.Location = New Drawing.Point(8, y)
-                    ' A bound box shows its column's name to its left.
-                    If c.DataBindings.Count > 0 Then
-                        Window.Controls.Add(New SWF.Label With {.Text = c.DataBindings(0).BindingMemberInfo.BindingField, .Location = c.Location + New Drawing.Size(0, 4), .AutoSize = True})
+                    ' A box shows to its left the name of its column, or the caption that the definition gives it.
+                    Dim cap = If(c.DataBindings.Count > 0, c.DataBindings(0).BindingMemberInfo.BindingField, If(l.Length > 4 AndAlso (TypeOf c Is SWF.TextBoxBase OrElse TypeOf c Is SWF.ComboBox OrElse TypeOf c Is SWF.DateTimePicker), l(4), ""))
+                    If cap <> "" Then
+                        Window.Controls.Add(New SWF.Label With {.Text = cap, .Location = c.Location + New Drawing.Size(0, 4), .AutoSize = True})
                         c.Left = 100
                     End If
                     y += c.Height + 6 : x = 8
