@@ -186,16 +186,6 @@ Namespace Foxtable.WinForm
             Base.Insert(index, n)
             Return n
         End Function
-        Public Function Add(text As String) As TreeNode
-            Dim n As New TreeNode(text)
-            Base.Add(n)
-            Return n
-        End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Base.Count
-            End Get
-        End Property
         Public Function GetEnumerator() As IEnumerator
             Return Base.GetEnumerator()
         End Function

@@ -222,9 +222,6 @@ Namespace Foxtable
             Return New Table(name, DataTables(child), parent, rel(0), rel(1))
         End Function
 
-        Public Function Contains(name As String) As Boolean
-            Return Items.ContainsKey(name)
-        End Function
     End Class
 
 End Namespace
