@@ -10,12 +10,12 @@ Public Class Advisory
     End Function
 
     <Fact> Public Sub WorkRecord()
-        Units()
+        Ui.AddRow(Units(), "Table3")
         Dim t = Tables("顾问单位.工作记录")
-        t.AddNew()
         Dim f = Ui.Open("工作记录编辑")
-        f.Controls("F_开始时间").Value = #2024-03-01 09:00#
-        f.Controls("DateTimePicker2").Value = #2024-03-01 10:30#
+        f.Controls("F_开始时间").Text = "2024-03-01 14:00"
+        f.Controls("DateTimePicker2").Text = "2024-03-01 16:30"
+        Assert.Equal("2024-03-01 14:00", f.Controls("F_开始时间").Text)
         Ui.Click(f, "Button1")
         Assert.Equal("请选择【事务类型】!", Ui.Last())
         f.Controls("ComboBox1").Text = "诉讼"
@@ -24,7 +24,7 @@ Public Class Advisory
         f.Controls("TextBox3").Text = "x"
         Ui.Click(f, "Button1")
         Assert.False(f.Opened)
-        Assert.Equal(90.0, Sql("select 工作时长 from 工作记录 where 单位ID='U1' and 工作内容='x'"))
+        Assert.Equal(150.0, Sql("select 工作时长 from 工作记录 where 单位ID='U1' and 工作内容='x'"))
         f = Ui.Open("工作记录编辑")
         f.Controls("TextBox3").Text = "y"
         Ui.Click(f, "Button2")
@@ -33,9 +33,8 @@ Public Class Advisory
     End Sub
 
     <Fact> Public Sub LoanCase()
-        Units()
-        Dim t = Tables("顾问单位.贷款案件")
-        t.AddNew()
+        Dim u = Units(), t = Tables("顾问单位.贷款案件")
+        Ui.AddRow(u, "Table4")
         Dim f = Ui.Open("贷款案件编辑")
         Ui.Click(f, "Button1")
         Assert.Equal("请输入【贷款方】", Ui.Last())
@@ -46,7 +45,7 @@ Public Class Advisory
         Ui.Click(f, "Button1")
         Assert.False(f.Opened)
         Assert.Equal("U1", Sql("select 单位ID from 贷款案件 where 案件名称='借款'"))
-        t.AddNew()
+        Ui.AddRow(u, "Table4")
         f = Ui.Open("贷款案件编辑")
         f.Controls("F_贷款方").Text = "信用社"
         Ui.Click(f, "Button2")
@@ -55,7 +54,7 @@ Public Class Advisory
     End Sub
 
     <Fact> Public Sub SalesLead()
-        Tables("销售机会").AddNew()
+        Ui.Tool("增加行", "销售机会")
         Dim f = Ui.Open("案源编辑")
         For Each c In {"客户名称", "联系电话", "销售人员", "销售阶段"}
             Ui.Click(f, "Button1")
@@ -72,7 +71,7 @@ Public Class Advisory
         Ui.Click(f, "Button1")
         Assert.False(f.Opened)
         Assert.Equal("客户名称", Sql("select 客户名称 from 销售机会"))
-        Tables("销售机会").AddNew()
+        Ui.Tool("增加行")
         f = Ui.Open("案源编辑")
         f.Controls("F_客户名称").Text = "z"
         Ui.Click(f, "Button2")

@@ -92,11 +92,11 @@ Public Class Cases
     <Fact> Sub CaseNumbersAndConflicts()
         Exec("insert into 律师信息(律师编号) values('L1')", "insert into 案件信息(案件编号,主办律师,当事人,对方当事人) values('C1','L1','王五','赵六'),('C2','L1','赵六乙',''),('C3','L2','','')")
         Dim v = Tables("律师信息.案件信息"), f = Ui.Open("案件编辑new"), h = Tables("案号视图")
-        v.AddNew() : Ui.Open("案号选择")
+        Ui.AddRow(Ui.Open("律师信息"), "Table1") : Ui.Open("案号选择")
         Assert.Equal("C22", h.Current("案件编号") & h.Rows.Count)
         f.Close() : Assert.Equal(2, v.Rows.Count)
         f = Ui.Open("冲突检索") : Put(f, "TextBox1", "赵六") : K(f, 1)
-        Assert.Equal(2, Tables("冲突检索_Table1").Rows.Count)
+        Assert.Equal(2, CType(f.Controls("Table1"), DataGridView).RowCount)
         K(f, 2) : Assert.False(f.Opened)
     End Sub
 
@@ -119,11 +119,12 @@ Public Class Cases
     <Fact> Sub EditorsDropEmptyRecords()
         Exec("insert into 案件信息(案件编号) values('C1')")
         Dim r = Tables("案件信息.案例法规库"), b = Tables("案件信息.保全信息")
-        r.AddNew() : K(Ui.Open("案例法规编辑"), 1) : Assert.Equal(0, r.Rows.Count)
-        r.AddNew() : Dim f = Ui.Open("案例法规编辑")
+        Dim c = Ui.Open("案件编辑")
+        Ui.AddRow(c, "Table5") : K(Ui.Open("案例法规编辑"), 1) : Assert.Equal(0, r.Rows.Count)
+        Ui.AddRow(c, "Table5") : Dim f = Ui.Open("案例法规编辑")
         Put(f, "F_主题", "甲") : K(f, 1)
         Assert.Equal("甲False", r.Current("主题") & f.Opened)
-        b.AddNew() : f = Ui.Open("保全信息编辑") : K(f, 1)
+        Ui.AddRow(c, "Table4") : f = Ui.Open("保全信息编辑") : K(f, 1)
         Assert.Equal("0False", b.Rows.Count & f.Opened)
     End Sub
 

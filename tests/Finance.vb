@@ -37,7 +37,7 @@ Public Class Finance
 
     ' An edit form of the current row: checks in order, saves and closes; Button2 drops a new row.
     Private Shared Sub Edit(form As String, t As String, ParamArray fields() As String)
-        Tables(t).AddNew()
+        Ui.Tool("增加行", t)
         Dim f = Ui.Open(form)
         For Each x In fields
             Ui.Click(f, "Button1")
@@ -48,7 +48,7 @@ Public Class Finance
         Ui.Click(f, "Button1")
         Assert.Equal(1L, Ui.Sql($"select count(*) from {t} where {fields.Last()}='x'"))
         Assert.False(f.Opened)
-        Tables(t).AddNew()
+        Ui.Tool("增加行")
         f = Ui.Open(form)
         f.Controls("F_" & fields(0)).Text = "y"
         Ui.Click(f, "Button2")
@@ -83,7 +83,7 @@ Public Class Finance
 
     ' The direction enables one amount box and zeroes the other; an expense must be above zero.
     <Fact> Public Sub NewIncomeExpense()
-        Tables("收支记录").AddNew()
+        Ui.Tool("增加行", "收支记录")
         Dim f = Ui.Open("收支记录新增"), c = Function(n As String) f.Controls(n)
         Ui.Click(f, "Button1")
         Assert.Equal("请选择【收支类型】", Ui.Last())
@@ -101,7 +101,7 @@ Public Class Finance
         Ui.Click(f, "Button1")
         Assert.Equal("支出,0.0,300.0", Ui.Sql("select 收支方向||','||收入金额||','||支出金额 from 收支记录"))
         Assert.False(f.Opened)
-        Tables("收支记录").AddNew()
+        Ui.Tool("增加行")
         f = Ui.Open("收支记录新增")
         Ui.Click(f, "Button2")
         Assert.Equal(1, Tables("收支记录").Rows.Count)
@@ -116,6 +116,7 @@ Public Class Finance
         f.Controls("DateTimePicker1").Value = New Date(2023, 1, 1)
         f.Controls("DateTimePicker2").Value = New Date(2023, 2, 28)
         Ui.Click(f, "Button1")
+        Assert.Equal(Tables(form & "_Table1").Cols.Count, CType(f.Controls("Table1"), DataGridView).ColumnCount)
         Return Dump(form & "_Table1")
     End Function
 

@@ -43,6 +43,30 @@ Public Module Ui
         CType(f.Controls(button), Button).PerformClick()
     End Sub
 
+    ' The main window's tool strip: chooses a table when one is named, then clicks an item (增加行, 保存).
+    Public Sub Tool(item As String, Optional table As String = Nothing)
+        Dim s = BaseMainForm.Controls.OfType(Of ToolStrip).First(Function(x) Not TypeOf x Is MenuStrip)
+        If table IsNot Nothing Then CType(s.Items(0), ToolStripComboBox).SelectedItem = table
+        s.Items.Cast(Of ToolStripItem).First(Function(x) x.Text = item).PerformClick()
+    End Sub
+
+    Public Function MainGrid() As DataGridView
+        Return BaseMainForm.Controls.OfType(Of DataGridView).First()
+    End Function
+
+    ' A grid's context-menu item 增加行.
+    Public Sub AddRow(f As Foxtable.Form, grid As String)
+        CType(f.Controls(grid), DataGridView).ContextMenuStrip.Items(0).PerformClick()
+    End Sub
+
+    ' Types into a cell of a grid; False where the grid begins no edit there.
+    Public Function Cell(g As DataGridView, row As Integer, col As String, text As String) As Boolean
+        g.CurrentCell = g(col, row)
+        If Not g.BeginEdit(True) Then Return False
+        g.EditingControl.Text = text
+        Return g.EndEdit()
+    End Function
+
     ' The text of the last dialog shown.
     Public Function Last() As String
         Return Shown.LastOrDefault()

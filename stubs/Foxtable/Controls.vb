@@ -25,7 +25,7 @@ End Namespace
 Namespace Foxtable.WinForm
 
     Friend Module Maker
-        Friend Function Make(f As Form, name As String, type As String, src As String) As SWF.Control
+        Friend Function Make(f As Form, name As String, type As String, src As String, Optional format As String = Nothing) As SWF.Control
             Dim c As SWF.Control
             Select Case type
                 Case "Button" : c = New SWF.Button With {.Text = If(src <> "", src, name), .Width = 104}
@@ -33,7 +33,7 @@ Namespace Foxtable.WinForm
                 Case "CheckBox" : c = New CheckBox With {.Text = name}
                 Case "ComboBox" : c = New ComboBox
                 Case "NumericComboBox" : c = New NumericComboBox
-                Case "DateTimePicker" : c = New DateTimePicker With {.Format = SWF.DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd"}
+                Case "DateTimePicker" : c = New DateTimePicker With {.Format = SWF.DateTimePickerFormat.Custom, .CustomFormat = If(format, "yyyy-MM-dd")}
                 Case "DropDownBox" : c = New DropDownBox With {.Form = src}
                 Case "TreeView" : c = New TreeView With {.Width = 300, .Height = 220}
                 Case "Chart" : c = New Chart
@@ -54,7 +54,9 @@ Namespace Foxtable.WinForm
                 ' Only a changed value is written (at once): the value shown from the row leaves the row
                 ' unchanged; a value that the code puts into the row is shown.
                 Dim write As EventHandler = Sub()
-                                                If t.Current IsNot Nothing AndAlso Convert.ToString(If(t.Current(col), b.NullValue)) <> Convert.ToString(CallByName(c, prop, CallType.Get)) Then b.WriteValue() : t.BS.EndEdit()
+                                                If t.Current IsNot Nothing AndAlso t.Current.Locked Then b.ReadValue() : Return
+                                                Dim r = t.Current?.Base
+                                                If t.Current IsNot Nothing AndAlso Convert.ToString(If(t.Current(col), b.NullValue)) <> Convert.ToString(CallByName(c, prop, CallType.Get)) Then b.WriteValue() : t.BS.EndEdit() : t.MoveTo(r)
                                             End Sub
                 AddHandler t.BS.ListChanged, Sub(s, e) If e.ListChangedType = ComponentModel.ListChangedType.ItemChanged AndAlso Not c.Focused Then b.ReadValue()
                 AddHandler c.TextChanged, write
@@ -254,12 +256,16 @@ Namespace Foxtable.WinForm
             AddHandler t.Layout, AddressOf Hide
             AddHandler DataBindingComplete, AddressOf Hide
             AddHandler Enter, Sub() Foxtable.Grid.Active = Me
+            ContextMenuStrip = New SWF.ContextMenuStrip
+            ContextMenuStrip.Items.Add("增加行", Nothing, Sub() View.AddNew())
+            ' A locked row takes no edit.
+            AddHandler CellBeginEdit, Sub(s, e) e.Cancel = View.Rows(e.RowIndex).Locked
             If f Is Nothing Then Return
             AddHandler CellDoubleClick, Sub(s, e) f.Fire(Name, "DoubleClick", New RowColEventArgs(f, View, e.RowIndex, ColIndex(e.ColumnIndex)))
             AddHandler CellBeginEdit, Sub(s, e)
                                           Dim a As New RowColEventArgs(f, View, e.RowIndex, ColIndex(e.ColumnIndex))
                                           f.Fire(Name, "PrepareEdit", a)
-                                          e.Cancel = a.Cancel
+                                          e.Cancel = e.Cancel OrElse a.Cancel
                                       End Sub
             Dim changed As EventHandler = Sub() f.Fire(Name, "CurrentChanged", New TableEventArgs(f, View))
             AddHandler t.BS.CurrentChanged, changed

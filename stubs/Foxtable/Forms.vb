@@ -111,7 +111,7 @@ Namespace Foxtable
             Ctls.Clear()
             Dim y = 8, x = 8
             For Each l In ProjectDef.Lines.Where(Function(d) d(0) = "control" AndAlso d(1) = Name)
-                Dim c = WinForm.Make(Me, l(2), l(3), If(l.Length > 4, l(4), ""))
+                Dim c = WinForm.Make(Me, l(2), l(3), If(l.Length > 4, l(4), ""), l.ElementAtOrDefault(5))
                 c.Name = l(2)
                 If TypeOf c Is SWF.Button AndAlso x + 110 > 800 Then x = 8 : y += 34
                 c.Location = New Drawing.Point(x, y)
@@ -201,10 +201,12 @@ Namespace Foxtable
         End Property
     End Class
 
-    ' The main window: a menu of the project's forms (from the menu table) and a grid of MainTable.
+    ' The main window: a menu of the project's forms (from the menu table), a grid of MainTable and a
+    ' tool strip to choose it among the project's tables, add a row to it and save every table.
     Public Class MainForm
         Inherits SWF.Form
         Private ReadOnly Grid As New WinForm.Grid With {.Dock = SWF.DockStyle.Fill}
+        Private ReadOnly Choice As New SWF.ToolStripComboBox With {.DropDownStyle = SWF.ComboBoxStyle.DropDownList}
         Public Sub New()
             Text = "律所管理"
             Width = 1000 : Height = 700
@@ -217,7 +219,16 @@ Namespace Foxtable
                 Next
                 menu.Items.Add(top)
             Next
+            Choice.Items.AddRange(ProjectDef.Lines.Where(Function(l) l(0) = "table").Select(Function(l) l(1)).ToArray())
+            AddHandler Choice.SelectedIndexChanged, Sub() MainTable = Tables(Choice.Text)
+            Dim tools As New SWF.ToolStrip
+            tools.Items.Add(Choice)
+            tools.Items.Add("增加行", Nothing, Sub() If MainTable IsNot Nothing Then MainTable.AddNew())
+            tools.Items.Add("保存", Nothing, Sub()
+                                               For Each t In DataTables.Items.Values.ToList() : t.Save() : Next
+                                           End Sub)
             Controls.Add(Grid)
+            Controls.Add(tools)
             Controls.Add(menu)
             MainMenuStrip = menu
             BaseMainForm = Me
@@ -225,6 +236,7 @@ Namespace Foxtable
         End Sub
         Friend Sub ShowTable(t As Table)
             Grid.Show(Nothing, t)
+            Choice.Text = t.Name
         End Sub
     End Class
 

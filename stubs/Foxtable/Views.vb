@@ -94,6 +94,8 @@ Namespace Foxtable
                 UserFilter = "" : BS.Filter = Nothing : BS.Sort = Nothing
                 BS.DataSource = New SD.DataView(value.Base)
                 ApplyFilter()
+                ' Mono's grid keeps the old columns: bind it anew.
+                If ShownIn IsNot Nothing AndAlso Not ShownIn.IsDisposed Then ShownIn.DataSource = Nothing : ShownIn.DataSource = BS
             End Set
         End Property
 
@@ -168,11 +170,16 @@ Namespace Foxtable
             Dim r = Data.Base.NewRow()
             If Parent IsNot Nothing AndAlso Parent.Current IsNot Nothing Then r(ChildCol) = If(Parent.Current(ParentCol), DBNull.Value)
             Data.Base.Rows.Add(r)
+            MoveTo(r)
+            Return New Row(Me, r)
+        End Function
+
+        ' Makes a row current again, after an edit has moved it in the sort order.
+        Friend Sub MoveTo(r As SD.DataRow)
             For i = 0 To BS.Count - 1
                 If CType(BS(i), SD.DataRowView).Row Is r Then BS.Position = i
             Next
-            Return New Row(Me, r)
-        End Function
+        End Sub
 
         Public Sub Save()
             BS.EndEdit()
