@@ -135,7 +135,7 @@ Public Class Lawyers
     End Sub
 
     <Fact> Sub InvoiceWithCasePicker()
-        Exec("insert into 案件信息(案件编号,主办律师,结算状态,当事人) values('C1','L1','未结算','甲')")
+        Exec("insert into 案件信息(案件编号,主办律师,结算状态,当事人) values('C1','L1','未结算','甲')", "insert into 发票记录(律师编号,收票人) values('L2','丙')")
         Tables("律师信息.发票记录").AddNew()("发票日期") = Date.Today
         Dim f = Open("律师开票")
         Steps(f, "请输入【案件编号】")
@@ -145,11 +145,10 @@ Public Class Lawyers
         Steps(f, "请输入【发票号】", "F_发票号=I1", "保存成功!")
         Assert.False(f.Opened)
         Assert.Equal("C1", Sql("select 案件编号 from 发票记录 where 收票人='甲'"))
-        f = Open("发票管理")
-        Tables("发票记录").Current("收票人") = "乙"
-        Click(f, "Button3")
-        Assert.False(f.Opened)
-        Assert.Equal("甲", DataTables("发票记录").DataRows(0)("收票人"))
+        f = Open("律师开票")
+        Typ(f, "F_收票人=乙")
+        Click(f, "Button2")
+        Assert.Equal("False甲", f.Opened & Tables("律师信息.发票记录").Current("收票人"))
     End Sub
 
     <Fact> Sub LawyerPicker()

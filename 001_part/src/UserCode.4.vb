@@ -122,7 +122,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub CancelInvoiceEdit(ByVal e As Foxtable.ControlEventArgs)
-        Dim r As Row = Tables("发票记录").Current
+        Dim r As Row = Tables("律师信息.发票记录").Current
         ' Reject undoes the unsaved edits of the current row before the form closes.
         r.Reject()
         e.Form.Close()
