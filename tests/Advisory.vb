@@ -133,6 +133,9 @@ Public Class Advisory
         Assert.Equal("2024年|2月|1|1.5", String.Join("|", c(0)("年"), c(0)("月"), c(0)("诉讼_数量"), c(0)("诉讼_工作时长")))
         Assert.Equal(2.5, c(2)("合计_工作时长"))
         Assert.Equal(2.5, Tables("顾问报表_Table2").Rows(2)("民事_工作时长"))
+        f.Controls("DateTimePicker1").Value = #2023-12-01# : f.Controls("DateTimePicker2").Value = #2023-12-31#
+        Ui.Click(f, "Button1")
+        Assert.Equal("咨询(0.5小时)刑事(0.5小时)", String.Concat({"Chart2", "Chart3"}.SelectMany(Function(n) CType(f.Controls(n).SeriesList, List(Of Foxtable.WinForm.ChartSeries))).Select(Function(x) x.Text)))
         Ui.Click(f, "Button5")
         Assert.False(f.Opened)
     End Sub

@@ -141,7 +141,7 @@ Public Class Finance
     <Fact> Public Sub BusinessReport()
         Dim y = Today.Year
         Ui.Exec($"insert into 收支记录(发生日期,收入金额,支出金额) values('{y}-01-01',12368,0),('{y}-01-01',0,5000),('{y - 1}-06-01',30000,0)",
-                $"insert into 案件信息(受理日期,案件类型,案由分类,当事人,代理费) values('{y}-01-01','民事','合同',1,20000),('{y}-01-01','民事','合同',2,5555),('{y}-01-01','刑事','盗窃',3,10000)")
+                $"insert into 案件信息(受理日期,案件类型,案由分类,当事人,代理费) values('{y}-01-01','民事','合同',1,20000),('{y}-01-01','民事','合同',2,5555),('{y}-01-01','刑事','盗窃',3,10000),('{y - 1}-01-01','刑事','盗窃',4,10000)")
         Dim f = Ui.Open("经营报表"), ch = Function(n As String) CType(f.Controls(n), WinForm.Chart)
         Assert.Equal("收入: 1.24万元|支出: 0.5万元|利润: 0.74万元", String.Join("|", {1, 2, 3}.Select(Function(i) f.Controls("Label" & i).Text)))
         Assert.Equal("收入,支出,利润", String.Join(",", ch("Chart1").SeriesList.Select(Function(s) s.Text)))
@@ -149,6 +149,8 @@ Public Class Finance
         Assert.Equal("民事(2)=2,66.67%;刑事(1)=1,33.33%;行政诉讼(0)=0,0%;非诉(0)=0,0%;民事(2.56)万=2.56,71.91%;刑事(1)万=1,28.09%;行政诉讼(0)万=0,0%;非诉(0)万=0,0%", String.Join(";", {"Chart2", "Chart3"}.SelectMany(Function(n) ch(n).SeriesList).Select(Function(s) s.Text & "=" & s.Y(0) & "," & s.DataLabelText)))
         Assert.Equal("案由分类,数量;合同,2;盗窃,1", Dump("统计表1"))
         f.Controls("NumericComboBox2").Value = y - 1
-        Assert.Equal("案由分类,数量;", Dump("统计表1"))
+        Assert.Equal("案由分类,数量;盗窃,1", Dump("统计表1"))
+        f.Controls("NumericComboBox1").Value = y - 1
+        Assert.Equal("民事(0)刑事(1)行政诉讼(0)非诉(0)民事(0)万刑事(1)万行政诉讼(0)万非诉(0)万", String.Concat({"Chart2", "Chart3"}.SelectMany(Function(n) ch(n).SeriesList).Select(Function(s) s.Text)))
     End Sub
 End Class

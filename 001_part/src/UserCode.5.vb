@@ -176,6 +176,7 @@ Partial Public Module UserCode
         chart1 = e.Form.Controls("Chart2")
         chart1.VisualEffect = True
         chart1.ChartType = Foxtable.ChartTypeEnum.Pie
+        chart1.SeriesList.Clear()
 
         For Each r2 In rcnt1.Rows
 
@@ -198,6 +199,7 @@ Partial Public Module UserCode
 
         chart1.VisualEffect = True
         chart1.ChartType = Foxtable.ChartTypeEnum.Pie
+        chart1.SeriesList.Clear()
 
         For Each r3 In rcnt1.Rows
 

@@ -77,6 +77,7 @@ Partial Public Module UserCode
         chart = e.Form.Controls("Chart2")
         chart.VisualEffect = True
         chart.ChartType = Foxtable.ChartTypeEnum.Pie
+        chart.SeriesList.Clear()
         For Each xRow As Foxtable.Row In Table1.Rows
             xSeries = chart.SeriesList.Add()
             xSeries.Length = 1
@@ -101,6 +102,7 @@ Partial Public Module UserCode
         chart = e.Form.Controls("Chart3")
         chart.VisualEffect = True
         chart.ChartType = Foxtable.ChartTypeEnum.Pie
+        chart.SeriesList.Clear()
         For Each xRow As Foxtable.Row In Table3.Rows
             xSeries = chart.SeriesList.Add()
             xSeries.Length = 1
