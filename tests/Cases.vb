@@ -73,6 +73,7 @@ Public Class Cases
         Assert.Equal("True1", Forms("案号选择").Opened & Tables("案号视图").Rows.Count)
         Pick(d, "案由选择", "民事") : Assert.Equal("", r("案由分类") & d.Text)
         Pick(d, "案由选择", "买卖") : Assert.Equal("买卖买卖False", r("案由分类") & d.Text & Forms("案由选择").Opened)
+        Pick(d, "案由选择", "民间借贷纠纷") : Assert.Equal("民间借贷纠纷", r("案由分类"))
         For Each x In {"当事人信息23", "对方当事人信息45"}
             Dim t = x.Remove(x.Length - 2), v = Tables("案件信息." & t)
             K(f, x(x.Length - 2)) : Assert.Equal("C12", v.Current("案件编号") & v.Rows.Count)

@@ -131,15 +131,18 @@ _Identify INTEGER PRIMARY KEY AUTOINCREMENT,
 );
 CREATE TABLE 保全信息 (
 _Identify INTEGER PRIMARY KEY AUTOINCREMENT,
-案件编号 TEXT
+案件编号 TEXT,
+内容 TEXT
 );
 CREATE TABLE 对方当事人信息 (
 _Identify INTEGER PRIMARY KEY AUTOINCREMENT,
-案件编号 TEXT
+案件编号 TEXT,
+名称 TEXT
 );
 CREATE TABLE 当事人信息 (
 _Identify INTEGER PRIMARY KEY AUTOINCREMENT,
-案件编号 TEXT
+案件编号 TEXT,
+名称 TEXT
 );
 CREATE TABLE 案例法规库 (
 _Identify INTEGER PRIMARY KEY AUTOINCREMENT,
@@ -186,7 +189,8 @@ _Identify INTEGER PRIMARY KEY AUTOINCREMENT,
 律所账户 TEXT
 );
 CREATE TABLE 收支类型 (
-_Identify INTEGER PRIMARY KEY AUTOINCREMENT
+_Identify INTEGER PRIMARY KEY AUTOINCREMENT,
+类型名称 TEXT
 );
 CREATE TABLE 律所账户 (
 _Identify INTEGER PRIMARY KEY AUTOINCREMENT,
@@ -256,13 +260,17 @@ _Identify INTEGER PRIMARY KEY AUTOINCREMENT,
 名称 TEXT
 );
 CREATE TABLE 提醒 (
-_Identify INTEGER PRIMARY KEY AUTOINCREMENT
+_Identify INTEGER PRIMARY KEY AUTOINCREMENT,
+内容 TEXT
 );
 CREATE VIEW 案件视图 AS SELECT _Identify, 案件编号, 主办律师, 当事人, 结算状态 FROM 案件信息;
 CREATE VIEW 案号视图 AS SELECT _Identify, 案件编号, 主办律师 AS 律师编号 FROM 案件信息;
 INSERT INTO 律所 (律所名称) VALUES ('');
 INSERT INTO 用户 (用户名, 密码, email, cid, reg, rcode, rtype, uid) VALUES ('', '', '', '', 0, '', '', '');
 INSERT INTO ftpserver (server, loguser, pwd) VALUES ('', '', '');
+INSERT INTO 案由分类 (一级, 二级, 三级, 四级) VALUES ('民事', '合同纠纷', '买卖合同纠纷', '分期付款买卖合同纠纷');
+INSERT INTO 案由分类 (一级, 二级, 三级, 四级) VALUES ('民事', '合同纠纷', '借款合同纠纷', '民间借贷纠纷');
+INSERT INTO 案由分类 (一级, 二级, 三级, 四级) VALUES ('民事', '劳动争议', '劳动合同纠纷', '追索劳动报酬纠纷');
 INSERT INTO "update" (updateflag, type) VALUES ('0', 'col');
 INSERT INTO "update" (updateflag, type) VALUES ('0', 'add');
 INSERT INTO groups (gname, qx) VALUES ('管理员', '');
