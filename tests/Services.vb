@@ -92,13 +92,17 @@ Public Class Services
 
     <Fact> Public Sub PasswordMail()
         Exec("insert into reguser(username,email,lvsuo) values('','a@b.c','正义')")
-        Dim f = Ui.Open("找回密码")
+        Dim f = Ui.Open("修改密码")
+        f.Controls("TextBox2").Text = "pw" : f.Controls("TextBox3").Text = "pw"
+        Ui.Click(f, "Button1")
+        f = Ui.Open("找回密码")
         f.Controls("TextBox1").Text = "a@b.c" : f.Controls("TextBox2").Text = "别所"
         Ui.Click(f, "Button1")
         Assert.Equal("验证信息不正确,请重新输入!", Ui.Last())
         f.Controls("TextBox2").Text = "正义"
         Ui.Click(f, "Button1")
-        Assert.Contains("To: a@b.c", IO.File.ReadAllText(IO.Directory.GetFiles(ProjectPath & "mail").Single()))
+        Dim m = IO.File.ReadAllText(IO.Directory.GetFiles(ProjectPath & "mail").Single())
+        Assert.Contains("To: a@b.c", m) : Assert.Contains("您的密码是pw,", m)
     End Sub
 
     <Fact> Public Sub OnlineRegistration()

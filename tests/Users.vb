@@ -115,8 +115,11 @@ Public Class Users
     End Sub
 
     <Fact> Public Sub ChangesPassword()
-        Sql("update 用户 set 密码='" & EncryptText("old", "YOUR_ENCRYPTION_KEY", "YOUR_ENCRYPTION_KEY") & "'")
         Dim f = Ui.Open("修改密码")
+        Fill(f, "TextBox2", "old", "TextBox3", "old")
+        Ui.Click(f, "Button1")
+        Assert.Equal("修改密码成功!False", Ui.Last() & f.Opened)
+        f = Ui.Open("修改密码")
         Fill(f, "TextBox1", "bad", "TextBox2", "new", "TextBox3", "new")
         Ui.Click(f, "Button1")
         Assert.Equal("原密码错误,请重新输入!", Ui.Last())

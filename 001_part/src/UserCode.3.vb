@@ -360,7 +360,7 @@ Partial Public Module UserCode
         End If
 
         pwd = row.Item("密码")
-        pwd = DecryptText(pwd, "<ENCRYPTION_KEY>", "<ENCRYPTION_IV>")
+        pwd = DecryptText(pwd, "YOUR_ENCRYPTION_KEY", "YOUR_ENCRYPTION_KEY")
         ' 应用程序连接字符串
         rright = "Provider=SQLOLEDB.1;Password=<DB_PASSWORD>;Persist Security Info=True;User ID=sa;Initial Catalog=lawyer;Data Source=203.0.113.10"
         If Not Connections.Contains("sqldb") Then

@@ -76,6 +76,7 @@ Namespace Foxtable
         End Function
 
         Public Function EncryptText(text As String, key As String, iv As String) As String
+            If text = "" Then Return ""
             Dim b = Encoding.UTF8.GetBytes(If(text, ""))
             Return Convert.ToBase64String(Cipher(key, iv).CreateEncryptor().TransformFinalBlock(b, 0, b.Length))
         End Function
