@@ -57,11 +57,13 @@ Public Class Services
         Tick(t, "ABC123")
         Assert.Equal("E:", f.Controls("ComboBox1").Text)
         Assert.False(f.TimerEnabled)
+        t.Text = "" : f.Controls("TextBox4").Text = "x"
+        Ui.Click(f, "Button1")
         f.Controls("TextBox2").Text = "x"
         Ui.Click(f, "Button1")
         f.Controls("TextBox2").Text = "" : f.Controls("TextBox4").Text = "x"
         Ui.Click(f, "Button1")
-        Assert.Equal({"注册码不正确,请重新输入!", "注册码不正确,请重新输入!"}, Ui.Shown)
+        Assert.Equal(Enumerable.Repeat("注册码不正确,请重新输入!", 3), Ui.Shown)
         Assert.Equal("", Sql("select rcode||rtype from 用户"))
     End Sub
 

@@ -335,7 +335,7 @@ Partial Public Module UserCode
             ' A trial code must decrypt to the entered uid followed directly by the user name,
             ' with no separator.
             pcode = uid & uname
-            If DecryptText(rcode2, "REGISTRATION_KEY_PLACEHOLDER", "REGISTRATION_KEY_PLACEHOLDER") = pcode Then
+            If pcode <> "" AndAlso DecryptText(rcode2, "REGISTRATION_KEY_PLACEHOLDER", "REGISTRATION_KEY_PLACEHOLDER") = pcode Then
                 row("uid") = uid
                 row("rcode") = rcode2
                 row("rtype") = "2"
