@@ -57,11 +57,13 @@ Public Class Services
         Tick(t, "ABC123")
         Assert.Equal("E:", f.Controls("ComboBox1").Text)
         Assert.False(f.TimerEnabled)
+        t.Text = "" : f.Controls("TextBox4").Text = "x"
+        Ui.Click(f, "Button1")
         f.Controls("TextBox2").Text = "x"
         Ui.Click(f, "Button1")
         f.Controls("TextBox2").Text = "" : f.Controls("TextBox4").Text = "x"
         Ui.Click(f, "Button1")
-        Assert.Equal({"注册码不正确,请重新输入!", "注册码不正确,请重新输入!"}, Ui.Shown)
+        Assert.Equal(Enumerable.Repeat("注册码不正确,请重新输入!", 3), Ui.Shown)
         Assert.Equal("", Sql("select rcode||rtype from 用户"))
     End Sub
 
@@ -92,13 +94,17 @@ Public Class Services
 
     <Fact> Public Sub PasswordMail()
         Exec("insert into reguser(username,email,lvsuo) values('','a@b.c','正义')")
-        Dim f = Ui.Open("找回密码")
+        Dim f = Ui.Open("修改密码")
+        f.Controls("TextBox2").Text = "pw" : f.Controls("TextBox3").Text = "pw"
+        Ui.Click(f, "Button1")
+        f = Ui.Open("找回密码")
         f.Controls("TextBox1").Text = "a@b.c" : f.Controls("TextBox2").Text = "别所"
         Ui.Click(f, "Button1")
         Assert.Equal("验证信息不正确,请重新输入!", Ui.Last())
         f.Controls("TextBox2").Text = "正义"
         Ui.Click(f, "Button1")
-        Assert.Contains("To: a@b.c", IO.File.ReadAllText(IO.Directory.GetFiles(ProjectPath & "mail").Single()))
+        Dim m = IO.File.ReadAllText(IO.Directory.GetFiles(ProjectPath & "mail").Single())
+        Assert.Contains("To: a@b.c", m) : Assert.Contains("您的密码是pw,", m)
     End Sub
 
     <Fact> Public Sub OnlineRegistration()
