@@ -74,7 +74,7 @@ Public Class Finance
         Dim f = Ui.Open("收支类型")
         Ui.Click(f, "Button1")
         Ui.Click(f, "Button1")
-        Tables("收支类型").Current("类型名称") = "办公"
+        Ui.Cell(f.Controls("Table1"), 1, "类型名称", "办公")
         Ui.Click(f, "Button2")
         Assert.Equal("保存成功!", Ui.Last())
         Assert.Equal("2办公", Ui.Sql("select count(*)||group_concat(类型名称) from 收支类型"))

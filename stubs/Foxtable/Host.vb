@@ -77,7 +77,7 @@ Namespace Foxtable
 
         Public Function EncryptText(text As String, key As String, iv As String) As String
             If text = "" Then Return ""
-            Dim b = Encoding.UTF8.GetBytes(If(text, ""))
+            Dim b = Encoding.UTF8.GetBytes(text)
             Return Convert.ToBase64String(Cipher(key, iv).CreateEncryptor().TransformFinalBlock(b, 0, b.Length))
         End Function
 
