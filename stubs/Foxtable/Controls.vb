@@ -252,9 +252,9 @@ Namespace Foxtable.WinForm
         Friend Sub Show(f As Form, t As Table)
             View = t : t.ShownIn = Me
             Width = 780 : Height = 200 : AllowUserToAddRows = False
-            DataSource = t.BS
             AddHandler t.Layout, AddressOf Hide
             AddHandler DataBindingComplete, AddressOf Hide
+            DataSource = t.BS
             AddHandler Enter, Sub() Foxtable.Grid.Active = Me
             ContextMenuStrip = New SWF.ContextMenuStrip
             ContextMenuStrip.Items.Add("增加行", Nothing, Sub() View.AddNew())
