@@ -54,9 +54,11 @@ Namespace Foxtable.WinForm
                 ' Only a changed value is written (at once): the value shown from the row leaves the row
                 ' unchanged; a value that the code puts into the row is shown.
                 Dim write As EventHandler = Sub()
-                                                If t.Current IsNot Nothing AndAlso t.Current.Locked Then b.ReadValue() : Return
-                                                Dim r = t.Current?.Base
-                                                If t.Current IsNot Nothing AndAlso Convert.ToString(If(t.Current(col), b.NullValue)) <> Convert.ToString(CallByName(c, prop, CallType.Get)) Then b.WriteValue() : t.BS.EndEdit() : t.MoveTo(r)
+                                                Dim r = t.Current
+                                                If r Is Nothing Then Return
+                                                ' A locked row keeps its value; an edited row stays current where the sort moves it.
+                                                If r.Locked Then b.ReadValue() : Return
+                                                If Convert.ToString(If(r(col), b.NullValue)) <> Convert.ToString(CallByName(c, prop, CallType.Get)) Then b.WriteValue() : t.BS.EndEdit() : t.MoveTo(r.Base)
                                             End Sub
                 AddHandler t.BS.ListChanged, Sub(s, e) If e.ListChangedType = ComponentModel.ListChangedType.ItemChanged AndAlso Not c.Focused Then b.ReadValue()
                 AddHandler c.TextChanged, write
