@@ -82,6 +82,8 @@ Public Class Services
         f.Controls("F_手续类别").Text = "民事"
         Ui.Click(f, "Button4")
         Assert.Contains("手续类别：民事", Doc("民事委托合同"))
+        f.Controls("F_手续类别").Text = "" : Ui.Click(f, "Button4")
+        Assert.Equal("手续类别须为民事、刑事或法律顾问!", Ui.Last())
         Ui.Click(f, "Button5")
         Assert.Contains("编号：S9", Doc("所涵"))
     End Sub

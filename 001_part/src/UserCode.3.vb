@@ -126,13 +126,14 @@ Partial Public Module UserCode
         t2 = e.Form.Controls("ComboBox1").text
 
         filter = "delflag='false'"
+        t1 = Replace(t1, "'", "''")
         If t1 <> "" Then
-            filter = "([主题] like '%" & t1 & "%' or [关键词1] Like '%" & t1 & "%' or [关键词2] like '%" & t1 & "%' or [关键词3] like '%" & t1 & "%')"
+            filter &= " and ([主题] like '%" & t1 & "%' or [关键词1] Like '%" & t1 & "%' or [关键词2] like '%" & t1 & "%' or [关键词3] like '%" & t1 & "%')"
         End If
         If t2 <> "" And t1 <> "" Then
             filter &= " and [类型] = '" & t2 & "'"
         ElseIf t1 = "" And t2 <> "" Then
-            filter = "[类型] = '" & t2 & "'"
+            filter &= " and [类型] = '" & t2 & "'"
         End If
         Tables.Item("案例法规库").Filter = filter
     End Sub
@@ -361,8 +362,8 @@ Partial Public Module UserCode
 
         pwd = row.Item("密码")
         pwd = DecryptText(pwd, "YOUR_ENCRYPTION_KEY", "YOUR_ENCRYPTION_KEY")
-        ' 应用程序连接字符串
-        rright = "Provider=SQLOLEDB.1;Password=<DB_PASSWORD>;Persist Security Info=True;User ID=sa;Initial Catalog=lawyer;Data Source=203.0.113.10"
+        ' 应用程序连接字符串(设置文件中的sqldb)
+        rright = Foxtable.ProjectConfig.GetConfigValue("sqldb", "")
         If Not Connections.Contains("sqldb") Then
             Connections.Add("sqldb", rright)
 
@@ -380,9 +381,9 @@ Partial Public Module UserCode
 
             '设置SMTP服务器地址
             Sender.Host = "smtp.163.com"
-            '设置邮箱登录账户和密码
-            Sender.Account = "lawmail01"
-            Sender.Password = "<SMTP_PASSWORD>"
+            '设置邮箱登录账户和密码(设置文件中的mailaccount和mailpassword)
+            Sender.Account = Foxtable.ProjectConfig.GetConfigValue("mailaccount", "lawmail01")
+            Sender.Password = Foxtable.ProjectConfig.GetConfigValue("mailpassword", "")
 
             '设置发件人和收件人
             Sender.From = "lawmail01@mail.example"

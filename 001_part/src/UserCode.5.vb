@@ -311,7 +311,7 @@ Partial Public Module UserCode
 
     Public Sub AQf6AIqaveM7oWLT2(ByVal e As Foxtable.ControlEventArgs)
 
-        Tables("案件选择_Table1").Filter = "当事人 like '%" & e.Form.Controls("TextBox1").text & "%'"
+        Tables("案件选择_Table1").Filter = "当事人 like '%" & Replace(e.Form.Controls("TextBox1").text, "'", "''") & "%'"
     End Sub
 
 

@@ -8,20 +8,20 @@ Partial Public Module UserCode
         Dim StartDate As Date = e.Form.Controls("DateTimePicker1").value
         Dim EndDate As Date = e.Form.Controls("DateTimePicker2").value
         ' Moves the end to midnight after the chosen day so records on the end day count; since
-        ' the filters use <=, a record starting exactly at that midnight is also included.
+        ' the filters use <, a record starting exactly at that midnight is left out.
         EndDate = EndDate.AddDays(1)
-        Dim nMinutes As Integer = Tables("顾问单位.工作记录").Compute("Sum(工作时长)", "开始时间>='" & StartDate & "' and 开始时间<='" & EndDate & "'")
+        Dim nMinutes As Integer = Tables("顾问单位.工作记录").Compute("Sum(工作时长)", "开始时间>='" & StartDate & "' and 开始时间<'" & EndDate & "'")
         ' Work time is stored in minutes; for example, 150 minutes shows as 2.5 hours.
         Dim nHourse As Double = Round2(nMinutes / 60, 1)
         e.Form.Controls("Label4").text = "工作时长:" & nHourse & "小时"
         ' The retaining fee comes from the current unit row and is added in full, whatever the
         ' date range.
         Dim RetainFee As Double = Tables("顾问单位").Current("顾问费")
-        Dim IncomeFee As Double = Tables("顾问单位.工作记录").Compute("Sum(收费金额)", "开始时间>='" & StartDate & "' and 开始时间<='" & EndDate & "'")
+        Dim IncomeFee As Double = Tables("顾问单位.工作记录").Compute("Sum(收费金额)", "开始时间>='" & StartDate & "' and 开始时间<'" & EndDate & "'")
         e.Form.Controls("Label5").text = "总费用:" & RetainFee + IncomeFee & "元"
         ' For example, a 6000 retaining fee plus 1500 in charges over 2.5 hours gives 3000 per
         ' hour.
-        Dim nFeeHourse As Double = Round2((RetainFee + IncomeFee) / nHourse, 1)
+        Dim nFeeHourse As Double = If(nHourse = 0, 0, Round2((RetainFee + IncomeFee) / nHourse, 1))
 
         e.Form.Controls("Label6").text = "工时费:" & nFeeHourse & "元/小时"
 
@@ -36,13 +36,13 @@ Partial Public Module UserCode
         For i As Integer = 1 To 12
             xDate = New Date(nYear, i, 1)
             ' For example, February 2024 has 29 days, so after the next line yDate is 1 March;
-            ' with <=, a record at that midnight counts in both months.
+            ' with <, a record at that midnight counts in March alone.
             yDate = New Date(nYear, i, Date.DaysInMonth(nYear, i))
             yDate = yDate.AddDays(1)
             ' One row per month gives exactly 12 points, with empty months included.
             With DataTables("统计").AddNew(1)
                 .Item("月份") = i
-                .Item("工作时长") = Tables("顾问单位.工作记录").Compute("Sum(工作时长)", "开始时间>='" & xDate & "' and 开始时间<='" & yDate & "'")
+                .Item("工作时长") = Tables("顾问单位.工作记录").Compute("Sum(工作时长)", "开始时间>='" & xDate & "' and 开始时间<'" & yDate & "'")
                 .Item("工作时长") = Round2(.Item("工作时长") / 60, 1)
             End With
 
@@ -67,7 +67,7 @@ Partial Public Module UserCode
         Group1.Groups.AddDef("事务类型")
         Group1.Totals.AddDef("工作时长", False)
         ' Quotes in the unit code are doubled so the value stays inside its string literal.
-        Group1.Filter = "单位ID='" & Replace(CStr(Tables("顾问单位").Current("单位编码")), "'", "''") & "' and 开始时间>='" & StartDate & "' and 开始时间<='" & EndDate & "'"
+        Group1.Filter = "单位ID='" & Replace(CStr(Tables("顾问单位").Current("单位编码")), "'", "''") & "' and 开始时间>='" & StartDate & "' and 开始时间<'" & EndDate & "'"
         Group1.Build()
         Dim nSumTime1 As Integer
         Dim Table1 As Foxtable.Table
@@ -93,7 +93,7 @@ Partial Public Module UserCode
         Dim Group3 As New Foxtable.GroupTableBuilder("统计表3", Foxtable.DataTables("工作记录"))
         Group3.Groups.AddDef("业务类型")
         Group3.Totals.AddDef("工作时长", False)
-        Group3.Filter = "单位ID='" & Replace(CStr(Tables("顾问单位").Current("单位编码")), "'", "''") & "' and 开始时间>='" & StartDate & "' and 开始时间<='" & EndDate & "'"
+        Group3.Filter = "单位ID='" & Replace(CStr(Tables("顾问单位").Current("单位编码")), "'", "''") & "' and 开始时间>='" & StartDate & "' and 开始时间<'" & EndDate & "'"
         Group3.Build()
         Dim nSumTime3 As Integer
         Dim Table3 As Foxtable.Table
@@ -127,7 +127,7 @@ Partial Public Module UserCode
             .Totals.AddExp("工作时长", "Round([工作时长]/60,1)", False)
             .HorizontalTotal = True
             .VerticalTotal = True
-            .Filter = "单位ID='" & Replace(CStr(Tables("顾问单位").Current("单位编码")), "'", "''") & "' and 开始时间>='" & StartDate & "' and 开始时间<='" & EndDate & "'"
+            .Filter = "单位ID='" & Replace(CStr(Tables("顾问单位").Current("单位编码")), "'", "''") & "' and 开始时间>='" & StartDate & "' and 开始时间<'" & EndDate & "'"
         End With
         Tables("顾问报表_Table1").DataSource = oSqlGroup.BuildDataSource()
 
@@ -142,7 +142,7 @@ Partial Public Module UserCode
             .Totals.AddExp("工作时长", "Round([工作时长]/60,1)", False)
             .HorizontalTotal = True
             .VerticalTotal = True
-            .Filter = "单位ID='" & Replace(CStr(Tables("顾问单位").Current("单位编码")), "'", "''") & "' and 开始时间>='" & StartDate & "' and 开始时间<='" & EndDate & "'"
+            .Filter = "单位ID='" & Replace(CStr(Tables("顾问单位").Current("单位编码")), "'", "''") & "' and 开始时间>='" & StartDate & "' and 开始时间<'" & EndDate & "'"
         End With
         Tables("顾问报表_Table2").DataSource = oSqlGroup2.BuildDataSource()
 

@@ -35,6 +35,9 @@ Partial Public Module UserCode
         ElseIf OO_00oOO.Tables("律师信息.手续领取表").Current("手续类别") = "法律顾问" Then
             templatefile = OO_00oOO.ProjectPath + "Attachments\" + "法律顾问合同.docx"
             tempfile = OO_00oOO.ProjectPath + "Reports\" + "法律顾问合同.doc"
+        Else
+            MessageBox.Show("手续类别须为民事、刑事或法律顾问!")
+            Exit Sub
         End If
 
 
@@ -350,7 +353,7 @@ Partial Public Module UserCode
 
     Public Sub ClearReminders(ByVal e As Foxtable.FormEventArgs)
 
-        For Each r As Foxtable.Row In OO_00oOO.Tables("提醒").Rows
+        For Each r As Foxtable.Row In OO_00oOO.Tables("提醒").Rows.ToArray()
             r.Delete()
         Next
         OO_00oOO.Tables("提醒").Save()

@@ -23,35 +23,38 @@ Public Module UserCode
             Dim builder As ADOXBuilder
             builder = New ADOXBuilder("lawyer")
             builder.Open()
-            Dim t As ADOXTable
-            t = builder.Tables("案件信息")
-            ' Only 案由分类 is checked. If it exists, all five columns are assumed to exist.
-            If Not DataTables("案件信息").DataCols.Contains("案由分类") Then
-                t.AddColumn("案由分类", ADOXType.Char, 50)
-                t.AddColumn("案号", ADOXType.Char, 50)
-                t.AddColumn("扩展1", ADOXType.Char, 20)
-                t.AddColumn("扩展2", ADOXType.Char, 20)
-                t.AddColumn("扩展3", ADOXType.Char, 20)
-            End If
-            t = Nothing
-            If Not DataTables.Contains("工作流程模板") Then
-                Dim newtable = builder.NewTable("工作流程模板")
-                With newtable
-                    .AddColumn("模板名称", ADOXType.Char, 30)
-                    .AddColumn("说明", ADOXType.Char, 200)
-                End With
-                builder.AddTable(newtable, True, True)
+            Try
+                Dim t As ADOXTable
+                t = builder.Tables("案件信息")
+                ' Only 案由分类 is checked. If it exists, all five columns are assumed to exist.
+                If Not DataTables("案件信息").DataCols.Contains("案由分类") Then
+                    t.AddColumn("案由分类", ADOXType.Char, 50)
+                    t.AddColumn("案号", ADOXType.Char, 50)
+                    t.AddColumn("扩展1", ADOXType.Char, 20)
+                    t.AddColumn("扩展2", ADOXType.Char, 20)
+                    t.AddColumn("扩展3", ADOXType.Char, 20)
+                End If
+                t = Nothing
+                If Not DataTables.Contains("工作流程模板") Then
+                    Dim newtable = builder.NewTable("工作流程模板")
+                    With newtable
+                        .AddColumn("模板名称", ADOXType.Char, 30)
+                        .AddColumn("说明", ADOXType.Char, 200)
+                    End With
+                    builder.AddTable(newtable, True, True)
 
-                newtable = builder.NewTable("模板明细")
-                With newtable
-                    .AddColumn("模板ID", ADOXType.Int, 16)
-                    .AddColumn("流程节点", ADOXType.Char, 30)
-                    .AddColumn("顺序", ADOXType.Char, 16)
-                End With
-                builder.AddTable(newtable, True, True)
-            End If
+                    newtable = builder.NewTable("模板明细")
+                    With newtable
+                        .AddColumn("模板ID", ADOXType.Int, 16)
+                        .AddColumn("流程节点", ADOXType.Char, 30)
+                        .AddColumn("顺序", ADOXType.Char, 16)
+                    End With
+                    builder.AddTable(newtable, True, True)
+                End If
 
-            builder.Close()
+            Finally
+                builder.Close()
+            End Try
             ' The flag is reset only after the builder has closed. If a schema step throws, the
             ' flag stays "1" and the upgrade runs again on the next start.
             cm.CommandText = "update {update} set updateflag='0'"
@@ -71,27 +74,30 @@ Public Module UserCode
             Dim builder As ADOXBuilder
             builder = New ADOXBuilder("lawyer")
             builder.Open()
-            ' Checks the table names on the lawyer connection rather than the loaded DataTables,
-            ' so a table that exists but is not loaded still counts as present.
-            Dim tableList As List(Of String) = Connections("lawyer").GetTableNames
-            If Not tableList.Contains("工作流程模板") Then
-                Dim newtable = builder.NewTable("工作流程模板")
-                With newtable
-                    .AddColumn("模板名称", ADOXType.Char, 30)
-                    .AddColumn("说明", ADOXType.Char, 200)
-                End With
-                builder.AddTable(newtable, True, True)
+            Try
+                ' Checks the table names on the lawyer connection rather than the loaded DataTables,
+                ' so a table that exists but is not loaded still counts as present.
+                Dim tableList As List(Of String) = Connections("lawyer").GetTableNames
+                If Not tableList.Contains("工作流程模板") Then
+                    Dim newtable = builder.NewTable("工作流程模板")
+                    With newtable
+                        .AddColumn("模板名称", ADOXType.Char, 30)
+                        .AddColumn("说明", ADOXType.Char, 200)
+                    End With
+                    builder.AddTable(newtable, True, True)
 
-                newtable = builder.NewTable("模板明细")
-                With newtable
-                    .AddColumn("模板ID", ADOXType.Int, 16)
-                    .AddColumn("流程节点", ADOXType.Char, 30)
-                    .AddColumn("顺序", ADOXType.Char, 16)
-                End With
-                builder.AddTable(newtable, True, True)
-            End If
+                    newtable = builder.NewTable("模板明细")
+                    With newtable
+                        .AddColumn("模板ID", ADOXType.Int, 16)
+                        .AddColumn("流程节点", ADOXType.Char, 30)
+                        .AddColumn("顺序", ADOXType.Char, 16)
+                    End With
+                    builder.AddTable(newtable, True, True)
+                End If
 
-            builder.Close()
+            Finally
+                builder.Close()
+            End Try
             ' Resets only the 'add' row, leaving any other updateflag rows untouched.
             cm.CommandText = "update {update} set updateflag='0' where type='add'"
             cm.ExecuteNonQuery()
