@@ -46,6 +46,7 @@ Public Class Lawyers
         Click(f, "Button9")
         Assert.True(Forms("律师个人页").Opened)
         Click(f, "Button4") : Click(f, "Button4")
+        f.Close() : Assert.False(f.Opened) : f = Open("律师信息")
         Click(f, "Button9")
         Assert.Equal("请选择一位律师", Last())
         Click(f, "Button2")

@@ -345,7 +345,7 @@ Partial Public Module UserCode
     Public Sub PreventCloseWithUnsavedLawyer(ByVal e As Foxtable.FormEventArgs)
         ' Any row state other than Unchanged keeps the form open until the current lawyer row is
         ' saved or rejected.
-        If Tables("律师信息").Current.DataRow.RowState <> Foxtable.DataRowState.Unchanged Then
+        If Tables("律师信息").Current IsNot Nothing AndAlso Tables("律师信息").Current.DataRow.RowState <> Foxtable.DataRowState.Unchanged Then
             e.Cancel = True
         End If
     End Sub
