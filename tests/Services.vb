@@ -36,10 +36,10 @@ Public Class Services
 
     <Fact> Public Sub NumberingServer()
         Dim k = "AJ" & Format(Date.Today, "yyyyMM")
-        Assert.Equal(k & "0001", Functions.Execute("A01PjlWzm08LLpznR", "AJ"))
-        Assert.Equal(k & "0002", Functions.Execute("A01PjlWzm08LLpznR", "AJ"))
+        Assert.Equal(k & "0001", Functions.Execute("GetServerNumber", "AJ"))
+        Assert.Equal(k & "0002", Functions.Execute("GetServerNumber", "AJ"))
         QQClient.Ready = False
-        Assert.Equal("w", Functions.Execute("A01PjlWzm08LLpznR", "AJ"))
+        Assert.Equal("w", Functions.Execute("GetServerNumber", "AJ"))
     End Sub
 
     <Fact> Public Sub UnregisteredMachine()

@@ -79,7 +79,7 @@ Public Module Ui
     End Sub
 
     Public Function Sql(text As String) As Object
-        Return Functions.Execute("AXQapSPASs5grhpRm", "sqldb", text)
+        Return Functions.Execute("GetOuterValue", "sqldb", text)
     End Function
 
     Public Sub Answer(ParamArray replies() As DialogResult)

@@ -14,7 +14,7 @@ Imports Foxtable.Barcoding
 Imports 律师事务所管理系统单机版.Public
 
 Public Module UserCode
-    Function AAyhBUwq4WQS0E333(ByVal Args() As Object)
+    Function UpgradeSchema(ByVal Args() As Object)
         Dim cm As New SQLCommand
         cm.ConnectionName = "update"
         cm.CommandText = "select updateflag from {update}"
@@ -65,7 +65,7 @@ Public Module UserCode
         End If
     End Function
 
-    Function Ax18wlXTSEV8osezA(ByVal Args() As Object)
+    Function AddWorkflowTables(ByVal Args() As Object)
         Dim cm As New SQLCommand
         cm.ConnectionName = "update"
         cm.CommandText = "select updateflag from {update} where type='add'"
@@ -105,7 +105,7 @@ Public Module UserCode
         End If
     End Function
     
-    Function A01PjlWzm08LLpznR(ByVal Args() As Object)
+    Function GetServerNumber(ByVal Args() As Object)
         Dim s1 As String
         Dim s As String = Args(0)
         '自动生成编号
@@ -159,7 +159,7 @@ Public Module UserCode
         ' failure, so callers must test for it.
         Return s1
     End Function
-    Function ABVhvIPKq1m4MScR8(ByVal Args() As Object)
+    Function ExecuteOuterCommand(ByVal Args() As Object)
         Dim cn As Object = Args(0)
         Dim sql As Object = Args(1)
         Dim cmo As New SQLCommand
@@ -167,7 +167,7 @@ Public Module UserCode
         cmo.CommandText = sql
         Return cmo.ExecuteNonQuery
     End Function
-    Function AXQapSPASs5grhpRm(ByVal Args() As Object)
+    Function GetOuterValue(ByVal Args() As Object)
         Dim cn As Object = Args(0)
         Dim sql As Object = Args(1)
         Dim cmo As New SQLCommand
@@ -175,7 +175,7 @@ Public Module UserCode
         cmo.CommandText = sql
         Return cmo.ExecuteScalar
     End Function
-    Function AKPw40BaQj1naO7CU(ByVal Args() As Object)
+    Function GetOuterDataTable(ByVal Args() As Object)
         Dim cn As Object = Args(0)
         Dim sql As Object = Args(1)
         Dim a As Boolean = False
@@ -188,7 +188,7 @@ Public Module UserCode
         cmo.CommandText = sql
         Return cmo.ExecuteReader(a)
     End Function
-    Function AiYwEl14ozuKGmTXo(ByVal Args() As Object)
+    Function NewCaseNumber(ByVal Args() As Object)
         Dim s As String = Args(0)
         Dim dates As String
         Dim s1 As String  '生成的案件编号
@@ -288,7 +288,7 @@ Public Module UserCode
 
 
     End Function
-    Function APABO6aCl4KliOpgq(ByVal Args() As Object)
+    Function NewSettlementNumber(ByVal Args() As Object)
         Dim s As String = Args(0)
         Dim dates As String
         Dim s1 As String  '生成的流水编号
@@ -320,8 +320,8 @@ Namespace My
 
         Protected Overrides Sub OnCreateMainForm()
             OpenProject(My.Application.Info.DirectoryPath)
-            Functions.Execute("AAyhBUwq4WQS0E333")
-            Functions.Execute("Ax18wlXTSEV8osezA")
+            Functions.Execute("UpgradeSchema")
+            Functions.Execute("AddWorkflowTables")
             Foxtable.Forms("登录").Open()
             Me.MainForm = New MainForm
         End Sub
