@@ -10,7 +10,7 @@ Partial Public Module UserCode
 #Region "报表"
 
 
-    Public Sub AdI9TwGYPRdpI1lPS(ByVal e As Foxtable.FormEventArgs) '按钮单击
+    Public Sub ShowBusinessReport(ByVal e As Foxtable.FormEventArgs) '按钮单击
 
         e.Form.Controls("NumericComboBox1").value = Date.Today.Year
         e.Form.Controls("NumericComboBox2").value = Date.Today.Year
@@ -108,7 +108,7 @@ Partial Public Module UserCode
 
 
 #Region "顾问单位"
-    Public Sub AM8VlCSMB1AhiwUkA(ByVal e As Foxtable.ControlEventArgs) '按钮单击
+    Public Sub SearchAdvisoryClients(ByVal e As Foxtable.ControlEventArgs) '按钮单击
         Dim sf As String = e.Form.Controls("TextBox1").text
         Dim f As String
         ' An empty box leaves f as Nothing, which clears the filter and shows all units. The % on
@@ -118,7 +118,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "律师信息"
-    Public Sub AklZcHJrLnXylgiVO(ByVal e As ControlEventArgs) '插入前撤销新增
+    Public Sub PreviousLawyer(ByVal e As ControlEventArgs) '插入前撤销新增
         Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息")
         ' Only a row still in the Detached state, a new row not yet added to the table, is
         ' abandoned by stepping the position back one. Existing rows are left untouched.
@@ -130,7 +130,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "收支记录新增"
-    Public Sub AsW1Dz39WK1P0JciB(ByVal e As ControlEventArgs) '按钮单击
+    Public Sub SaveIncomeExpense(ByVal e As ControlEventArgs) '按钮单击
 
         ' The checks run in order and only the first missing field is reported. The row is saved
         ' and the form closed only after all checks pass.
@@ -168,7 +168,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "收支记录.记账"
-    Public Sub AHrTGFFwhU8eORfzN(ByVal e As ControlEventArgs) '按钮单击
+    Public Sub DeleteLawyerAccountEntry(ByVal e As ControlEventArgs) '按钮单击
 
         Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息.律师个人户")
         If Not t.Current Is Nothing Then
@@ -186,7 +186,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "刪除律师信息"
-    Public Sub AAg6dLZ5WsdnHHYGX(ByVal e As ControlEventArgs) '刪除律师
+    Public Sub DeleteLawyer(ByVal e As ControlEventArgs) '刪除律师
 
         Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息")
         If Not t.Current Is Nothing Then t.Current.Delete()
@@ -195,12 +195,12 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "统计师部移动"
-    Public Sub A8mPlFn2Ve0LfTBhT(ByVal e As ControlEventArgs) '按钮单击
+    Public Sub MoveCaseColumnLeft(ByVal e As ControlEventArgs) '按钮单击
         Syscmd.Column.MoveLeft()
     End Sub
 #End Region
 #Region "案号删除"
-    Public Sub Aim21kWWt1ateW5nQ(ByVal e As ControlEventArgs) '按钮单击
+    Public Sub DeleteOpposingParty(ByVal e As ControlEventArgs) '按钮单击
         Dim t As Foxtable.Table = OO_00oOO.Tables("案件信息.对方当事人信息")
         If Not t.Current Is Nothing Then
             t.Current.Delete()
@@ -214,7 +214,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "事务类型保存"
-    Public Sub AHcvJKQJVaBLCWD5u(ByVal e As ControlEventArgs) '按钮单击
+    Public Sub SaveMatterTypes(ByVal e As ControlEventArgs) '按钮单击
 
         ' One blank 类型名称 aborts the whole save, so no row is written.
         For Each dr As DataRow In OO_00oOO.DataTables("事务类型").DataRows
@@ -229,7 +229,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "获取主办律师的案号"
-    Public Sub AMPTapRPJD5vBooEz(ByVal e As Foxtable.FormEventArgs) '窗体打开后
+    Public Sub FilterLeadLawyerCaseNumbers(ByVal e As Foxtable.FormEventArgs) '窗体打开后
 
         ' The filter is applied only while 案件编辑new is open. It shows the case numbers of the
         ' current case's lead lawyer, largest first.
@@ -241,7 +241,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "发票作废"
-    Public Sub A3XL9t9V2c3vGhFvZ(ByVal e As ControlEventArgs) '按钮单击
+    Public Sub VoidLawyerInvoice(ByVal e As ControlEventArgs) '按钮单击
 
         Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息.发票记录")
         If Not t.Current Is Nothing Then
@@ -257,7 +257,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "导出"
-    Public Sub A2BIGMNrQ0k4mos5T(ByVal e As Foxtable.ControlEventArgs) '按钮单击
+    Public Sub ExportWorkRecords(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
         '创建SaveFileDialog对象
         Dim dlg As New SaveFileDialog
@@ -301,7 +301,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "放弃修改"
-    Public Sub AwoUZ2MLM1fyfrPWj(ByVal e As Foxtable.ControlEventArgs) '按钮单击
+    Public Sub CancelAdvisoryClientEdit(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
         Dim dr As Foxtable.Row = OO_00oOO.Tables("顾问单位").Current
         ' Discards unsaved edits to the current unit before the form closes.
@@ -311,7 +311,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "树视图选中"
-    Public Sub Ak8HRv2pimbrgTGHI(ByVal e As Foxtable.TreeViewEventArgs) '节点选择后
+    Public Sub SelectGroupPermissionNode(ByVal e As Foxtable.TreeViewEventArgs) '节点选择后
 
         Dim tm As TreeView = e.Form.Controls("TreeView1")
         Dim nodem As TreeNode
@@ -328,7 +328,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "导出表1"
-    Public Sub AwtOng3QYO5e2UuqU(ByVal e As Foxtable.ControlEventArgs) '按钮单击
+    Public Sub ExportAdvisoryMatterTypeReport(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
         '创建SaveFileDialog对象
         Dim dlg As New SaveFileDialog
@@ -369,7 +369,7 @@ Partial Public Module UserCode
 
 
 #Region "费用保存"
-    Public Sub AcQQ0xoxjSggyO88I(ByVal e As ControlEventArgs) '按钮单击
+    Public Sub SaveLawyerFeeEntry(ByVal e As ControlEventArgs) '按钮单击
         Dim dr As Foxtable.Row = OO_00oOO.Tables("律师信息.律师个人户").Current
         If dr("费用类别") = "" Then
             MessageBox.Show("请输入【费用类别】")
@@ -395,7 +395,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "导出表2"
-    Public Sub AMfrcEhWcZR5W7cJH(ByVal e As Foxtable.ControlEventArgs) '按钮单击
+    Public Sub ExportAdvisoryWorkRecords(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
         '创建SaveFileDialog对象
         Dim dlg As New SaveFileDialog
@@ -436,7 +436,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "保存用户权限"
-    Public Sub APIe24XLTNAGwOFx4(ByVal e As Foxtable.ControlEventArgs) '按钮单击
+    Public Sub SaveUserDataPermission(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
         Dim tm As TreeView = e.Form.Controls("TreeView1")
         Dim strqx As String
@@ -468,14 +468,14 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "开启律所账户"
-    Public Sub AxN3T5SvX1WjiMNc6(ByVal e As Foxtable.ControlEventArgs) '按钮单击
+    Public Sub AddFirmAccount(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
         OO_00oOO.Tables("律所账户").AddNew()
 
     End Sub
 #End Region
 #Region "案件信息.删除案件"
-    Public Sub A5SRfrTOZD8I4PFLJ(ByVal e As Foxtable.ControlEventArgs) '按钮单击
+    Public Sub DeleteLawyerCase(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
         Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息.案件信息")
         If Not t.Current Is Nothing Then
@@ -487,20 +487,20 @@ Partial Public Module UserCode
         End If
     End Sub
 #End Region
-    Public Sub Am8QZD2ipmGjVQL1E(ByVal e As ControlEventArgs) '刪除收支类型
+    Public Sub DeleteIncomeExpenseType(ByVal e As ControlEventArgs) '刪除收支类型
         Dim t As Foxtable.Table = OO_00oOO.Tables("收支类型")
         If Not t.Current Is Nothing Then t.Current.Delete() : OO_00oOO.DataTables("收支类型").Save()
         t = Nothing
     End Sub
 
-    Public Sub AoS8d2FFNlQwD0vab(ByVal e As ControlEventArgs) '开户行
+    Public Sub OpenFirmAccounts(ByVal e As ControlEventArgs) '开户行
 
         OO_00oOO.Forms("律所账户").Open(Integer.MaxValue, Integer.MaxValue)
 
     End Sub
 
 #Region "取消修改"
-    Public Sub A1y5XCUngPDBLwouF(ByVal e As Foxtable.ControlEventArgs) '按钮单击
+    Public Sub CancelProcedureEdit(ByVal e As Foxtable.ControlEventArgs) '按钮单击
         Dim dr As Foxtable.Row = OO_00oOO.Tables("律师信息.手续领取表").Current
         dr.Reject()
         e.Form.Close()
@@ -509,7 +509,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 #Region "统计表1数据查询"
-    Public Sub AjwQalcRQ5PwBOzyU(ByVal e As ControlEventArgs) '按钮单击
+    Public Sub QueryIncomeExpenseByType(ByVal e As ControlEventArgs) '按钮单击
         Dim d1, d2 As Date
         d1 = e.Form.Controls("DateTimePicker1").value
         d2 = e.Form.Controls("DateTimePicker2").value
@@ -532,7 +532,7 @@ Partial Public Module UserCode
     End Sub
 #End Region
 
-    Public Sub AQ4ktgCk9h2o2EP22(ByVal e As ControlEventArgs) '按钮单击
+    Public Sub MoveCaseColumnRight(ByVal e As ControlEventArgs) '按钮单击
         Syscmd.Column.MoveRight()
     End Sub
 

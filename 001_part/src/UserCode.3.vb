@@ -3,7 +3,7 @@ Imports Foxtable
 
 Partial Public Module UserCode
 
-    Sub AsoUNGkG89n97D2aF(ByVal e As Foxtable.ControlEventArgs)
+    Sub AddUser(ByVal e As Foxtable.ControlEventArgs)
         Dim username, username2, pass, userid, name1 As String
         userid = e.Form.Controls("UserName").Value
         username = e.Form.Controls("UserGroup").Value
@@ -54,7 +54,7 @@ Partial Public Module UserCode
         e.Form.Close()
     End Sub
 
-    Sub AOL2YN9GMOhJvhB1T(ByVal e As Foxtable.ControlEventArgs)
+    Sub DeleteWorkflowTemplate(ByVal e As Foxtable.ControlEventArgs)
             Dim row As Foxtable.Row
             row = Tables.Item("工作流程模板").Current
             If Not (row Is Nothing) Then
@@ -63,7 +63,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Sub AKFYKjqdBphhtr85P(ByVal e As Foxtable.ControlEventArgs)
+    Sub LoadInvoices(ByVal e As Foxtable.ControlEventArgs)
         Dim startdate, enddate As Date
 
         startdate = e.Form.Controls("DateTimePicker1").value
@@ -74,7 +74,7 @@ Partial Public Module UserCode
         Tables.Item("发票记录").Sort = "发票日期 DESC"
     End Sub
 
-    Sub A6gOkpP9u5BTRO3LE(ByVal e As Foxtable.TreeViewEventArgs)
+    Sub PickCaseCause(ByVal e As Foxtable.TreeViewEventArgs)
         '三级节点
         If e.Node.Level = 1 Then
             Dim row As Foxtable.Row = Tables.Item("案件信息").Current
@@ -99,7 +99,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Sub Aa8GzU4M6E1jh5bur(ByVal e As Foxtable.ControlEventArgs)
+    Sub BackupDatabase(ByVal e As Foxtable.ControlEventArgs)
             Dim dialog As New FolderBrowserDialog
             dialog.Description = "选择备份文件存放的文件夹"
             If dialog.ShowDialog() = DialogResult.OK Then
@@ -109,7 +109,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Sub AQdmuFURsKNP9adEZ(ByVal e As Foxtable.ControlEventArgs)
+    Sub CancelSalesLeadEdit(ByVal e As Foxtable.ControlEventArgs)
         Dim row As Foxtable.Row
         row = Tables.Item("销售机会").Current
 
@@ -120,7 +120,7 @@ Partial Public Module UserCode
         e.Form.Close()
     End Sub
 
-    Sub AK9y9MRNtEKCchFZn(ByVal e As Foxtable.ControlEventArgs)
+    Sub SearchLawLibrary(ByVal e As Foxtable.ControlEventArgs)
         Dim t1, t2, filter As String
         t1 = e.Form.Controls("TextBox1").text
         t2 = e.Form.Controls("ComboBox1").text
@@ -138,7 +138,7 @@ Partial Public Module UserCode
         Tables.Item("案例法规库").Filter = filter
     End Sub
 
-    Sub AlE9X1xhbteH2iZBK(ByVal e As Foxtable.ControlEventArgs)
+    Sub ComputeWorkDuration(ByVal e As Foxtable.ControlEventArgs)
         Dim kssj, jssj As DateTime
 
         kssj = Tables.Item("顾问单位.工作记录").Current.Item("开始时间")
@@ -150,7 +150,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Sub AJANVQ45UXCCwdAEL(ByVal e As Foxtable.ControlEventArgs)
+    Sub SaveGroups(ByVal e As Foxtable.ControlEventArgs)
         Dim R As Foxtable.Row
         For Each R In Tables.Item("分组管理_Table1").Rows
             If R.Item("gname") = "" Then
@@ -162,13 +162,13 @@ Partial Public Module UserCode
         System.Windows.Forms.MessageBox.Show("用户分组保存成功!")
     End Sub
 
-    Sub ACaKZOtiTHYodWtmV(ByVal e As Foxtable.ControlEventArgs)
+    Sub OpenClientAdvisoryReport(ByVal e As Foxtable.ControlEventArgs)
 
         Forms.Item("顾问报表").Open(Integer.MaxValue, Integer.MaxValue)
 
     End Sub
 
-    Sub Az6pp1lAIQ75ttvp0(ByVal e As Foxtable.TreeViewEventArgs)
+    Sub SelectUserDataNode(ByVal e As Foxtable.TreeViewEventArgs)
         Dim Tree As Foxtable.WinForm.TreeView
         Dim Node, Node2 As Foxtable.WinForm.TreeNode
 
@@ -185,14 +185,14 @@ Partial Public Module UserCode
 
     End Sub
 
-    Sub ANeI8aJDzdD9XgInI(ByVal e As Foxtable.ControlEventArgs)
+    Sub SaveAdvisoryContracts(ByVal e As Foxtable.ControlEventArgs)
 
             DataTables.Item("顾问合同").Save()
             System.Windows.Forms.MessageBox.Show("保存成功!")
 
     End Sub
 
-    Sub A6d5AS1VuSn7KawSO(ByVal e As Foxtable.ControlEventArgs)
+    Sub CancelLoanCaseEdit(ByVal e As Foxtable.ControlEventArgs)
             Dim row As Foxtable.Row
             row = Tables.Item("顾问单位.贷款案件").Current
             '侦除新增记录
@@ -203,7 +203,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Sub AHwj3JBYR2djxTYDd(ByVal e As Foxtable.ControlEventArgs)
+    Sub DeleteRegulationCategory(ByVal e As Foxtable.ControlEventArgs)
         With Tables.Item("法规库分类")
             If Not .Current Is Nothing Then
                 .Current.Delete()
@@ -212,11 +212,11 @@ Partial Public Module UserCode
         End With
     End Sub
 
-    Sub AlazfB0puyS0UdnII(ByVal e As Foxtable.ControlEventArgs)
+    Sub CloseRegistration(ByVal e As Foxtable.ControlEventArgs)
         e.Form.Close()
     End Sub
 
-    Sub At04H7UYGabrpbNV3(ByVal e As Foxtable.FormEventArgs)
+    Sub LockProcessedFeeEntry(ByVal e As Foxtable.FormEventArgs)
         Dim row As Foxtable.Row = Tables.Item("律师信息.律师个人户").Current
         If row.Item("状态") = "已处理" Then
             e.Form.Controls("Button1").enabled = False
@@ -225,7 +225,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Sub AAUVkDFWFH2KtKEFK(ByVal e As Foxtable.ControlEventArgs)
+    Sub NextLawyer(ByVal e As Foxtable.ControlEventArgs)
         With Tables.Item("律师信息")
             If Not .Current Is Nothing Then
                 If .Current.DataRow.RowState = Foxtable.DataRowState.Added Then
@@ -235,23 +235,23 @@ Partial Public Module UserCode
         End With
     End Sub
 
-    Sub AKocA6s0UgFhPQ0jS(ByVal e As Foxtable.FormEventArgs)
+    Sub RejectLawyerCaseEdit(ByVal e As Foxtable.FormEventArgs)
         Dim row As Foxtable.Row
         row = Tables.Item("律师信息.案件信息").Current
         '侦除新增记录
         row.Reject()
     End Sub
 
-    Sub AbYwcrJJEI4dJtx6Z(ByVal e As Foxtable.ControlEventArgs)
+    Sub SaveContactLog(ByVal e As Foxtable.ControlEventArgs)
         Tables.Item("销售机会.联系记录").Save()
     End Sub
 
-    Sub ApcWoNuPF57oSFbWg(ByVal e As Foxtable.ControlEventArgs)
+    Sub SaveIncomeExpenseTypes(ByVal e As Foxtable.ControlEventArgs)
         DataTables.Item("收支类型").Save()
         MessageBox.Show("保存成功!")
     End Sub
 
-    Sub ATVRLpV10vcBICza3(ByVal e As Foxtable.FormEventArgs)
+    Sub ShowTemplateImportButton(ByVal e As Foxtable.FormEventArgs)
         If Forms("案件编辑").Opened Then
             e.Form.Controls("Button4").Visible = True
         Else
@@ -259,7 +259,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Sub A4MEukyiDWCkOv1va(ByVal e As Foxtable.ControlEventArgs)
+    Sub OpenCaseNumberSelection(ByVal e As Foxtable.ControlEventArgs)
         Dim row As Foxtable.Row = Tables.Item("案件信息").Current
         If row.Item("主办律师") = "" Or row.IsNull("主办律师") Then
             MessageBox.Show("请先选择【主办律师】")
@@ -268,11 +268,11 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Sub AcHkYls1QcEfGZNek(ByVal e As Foxtable.ControlEventArgs)
+    Sub OpenPasswordRecovery(ByVal e As Foxtable.ControlEventArgs)
         Forms("找回密码").Open(Integer.MaxValue, Integer.MaxValue)
     End Sub
 
-    Sub ABSJlTfCCF408IibJ(ByVal e As Foxtable.ControlEventArgs)
+    Sub DeleteInvoice(ByVal e As Foxtable.ControlEventArgs)
         Dim bak As DialogResult
         bak = MessageBox.Show("确定要删除当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If bak = DialogResult.Yes Then
@@ -285,7 +285,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Sub ADmxiPamI0zk1xthq(ByVal e As Foxtable.ControlEventArgs)
+    Sub LoadIncomeExpenseRecords(ByVal e As Foxtable.ControlEventArgs)
         Dim startdate, enddate As Date
 
         startdate = e.Form.Controls("DateTimePicker1").value
@@ -296,7 +296,7 @@ Partial Public Module UserCode
         Tables.Item("收支记录").Sort = "发生日期 DESC"
     End Sub
 
-    Sub AYKIhkQaESTyDQJJB(ByVal e As Foxtable.FormEventArgs)
+    Sub RejectCaseEdit(ByVal e As Foxtable.FormEventArgs)
         Dim row As Foxtable.Row
         row = Tables.Item("案件信息").Current
 
@@ -304,7 +304,7 @@ Partial Public Module UserCode
         row.Reject()
     End Sub
 
-    Sub AEbojSsRzXyYMdOwb(ByVal e As Foxtable.ControlEventArgs)
+    Sub CancelLawyerFeeEntry(ByVal e As Foxtable.ControlEventArgs)
         Dim row, row1 As Foxtable.Row
         row = Tables.Item("律师信息.律师个人户").Current
         For Each row1 In Tables.Item("律师信息.律师个人户.提成明细").Rows
@@ -315,12 +315,12 @@ Partial Public Module UserCode
         e.Form.Close()
     End Sub
 
-    Sub ALOdacVsrswUeen7E(ByVal e As Foxtable.TreeViewEventArgs)
+    Sub PickCaseCauseFilter(ByVal e As Foxtable.TreeViewEventArgs)
         e.Form.DropDownBox.Value = e.Node.Text
         e.Form.DropDownBox.CloseDropdown()
     End Sub
 
-    Sub ADZd2aeUKQkLenRTI(ByVal e As Foxtable.ControlEventArgs)
+    Sub SendSelectedLawyer(ByVal e As Foxtable.ControlEventArgs)
         '传递律师到增加用户窗体
         Dim row As Foxtable.Row
         row = Tables.Item("律师选择_Table1").Current
@@ -338,14 +338,14 @@ Partial Public Module UserCode
         e.Form.Close()
     End Sub
 
-    Sub AwuxTNYPUnfBlPxYL(ByVal e As Foxtable.ControlEventArgs)
+    Sub AddBusinessType(ByVal e As Foxtable.ControlEventArgs)
         With Tables.Item("业务类型")
             .AddNew()
         End With
 
     End Sub
 
-    Sub A90W3svGIxUtFD2dh(ByVal e As Foxtable.ControlEventArgs)
+    Sub RecoverPassword(ByVal e As Foxtable.ControlEventArgs)
         Dim row As Foxtable.Row = Tables.Item("用户").Rows.Item(0)
         Dim pwd, rright, mail, lvsuo As String
         Dim rregname As String
@@ -403,7 +403,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Sub AWYdtYkLiPluhkb3v(ByVal e As Foxtable.FormEventArgs)
+    Sub SortProcedureRecords(ByVal e As Foxtable.FormEventArgs)
         Tables.Item("律师信息.手续领取表").Sort = "手续编号 desc"
     End Sub
 

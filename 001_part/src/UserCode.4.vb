@@ -67,7 +67,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub CloseForm1(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CloseAddUser(ByVal e As Foxtable.ControlEventArgs)
         e.Form.Close()
     End Sub
 
@@ -322,11 +322,11 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub CloseForm2(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CloseChangeUser(ByVal e As Foxtable.ControlEventArgs)
         e.Form.Close()
     End Sub
 
-    Public Sub CancelInvoiceEdit2(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CancelInvoiceRecordEdit(ByVal e As Foxtable.ControlEventArgs)
         Dim r As Row = Tables("发票记录").Current
         r.Reject()
         e.Form.Close()
@@ -452,7 +452,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub CloseForm3(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CloseChangePassword(ByVal e As Foxtable.ControlEventArgs)
         e.Form.Close()
     End Sub
 
@@ -460,7 +460,7 @@ Partial Public Module UserCode
         Forms("顾问报表").Open()
     End Sub
 
-    Public Sub CloseForm4(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CloseAdvisoryReport(ByVal e As Foxtable.ControlEventArgs)
         e.Form.Close()
     End Sub
 

@@ -9,7 +9,7 @@ Partial Public Module UserCode
     ''' The first row with an empty name stops the handler, so nothing in the table is saved until
     ''' every name is filled.
     ''' </summary>
-    Public Sub AHR4TOxSBNZgRztlQ(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveAcceptingAuthorities(ByVal e As Foxtable.ControlEventArgs)
         Dim dr1 As DataRow
         For Each dr1 In DataTables("受理机关").DataRows
             If dr1.Item("名称") = "" Then
@@ -24,7 +24,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub AYVuYCueC8amwcr7N(ByVal e As Foxtable.FormEventArgs)
+    Public Sub LoadUnsettledCases(ByVal e As Foxtable.FormEventArgs)
         ' Only cases of the current lawyer that are still unsettled are loaded, and only when one
         ' of the two billing forms is open.
         If Forms("律师收支记账").Opened Or Forms("律师开票").Opened Then
@@ -40,7 +40,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub AHwfC6r5DB5EuR62b(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveSalesLead(ByVal e As Foxtable.ControlEventArgs)
 
         Dim r As Row
         r = Tables("销售机会").Current
@@ -64,7 +64,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub AUMGbtBQB6P4y8uoG(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub FirstLawyer(ByVal e As Foxtable.ControlEventArgs)
         With Tables("律师信息")
             If .Current IsNot Nothing AndAlso .Current.DataRow.RowState = 2 Then
                 .Position = 0 ' 设置第一行为当前行
@@ -73,22 +73,22 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub AFoImtcYJjMWjgDGl(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenGroupManagement(ByVal e As Foxtable.ControlEventArgs)
         Forms("分组管理").Open()
     End Sub
 
 
-    Public Sub AkpHVwhvdman4MCdg(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenLawFirmInfo(ByVal e As Foxtable.ControlEventArgs)
         Forms("律所信息").Open()
     End Sub
 
 
-    Public Sub AOUT6l3ZwwTZlmGQZ(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenWorkflowTemplates(ByVal e As Foxtable.ControlEventArgs)
         Forms("流程模板").Open()
     End Sub
 
 
-    Public Sub A51ViZs0SqzwhW0Kz(ByVal e As Foxtable.FormEventArgs)
+    Public Sub InitCauseFilterTree(ByVal e As Foxtable.FormEventArgs)
         Dim t As Foxtable.WinForm.TreeView
         t = CType(e.Form.Controls("TreeView1"), Foxtable.WinForm.TreeView)
 
@@ -97,7 +97,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub AlyUYNpSoWKGYU6w7(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub QueryCaseIncome(ByVal e As Foxtable.ControlEventArgs)
         Dim dt1 As DateTime, dt2 As DateTime
         dt1 = e.Form.Controls("DateTimePicker1").value
         dt2 = e.Form.Controls("DateTimePicker2").value
@@ -122,7 +122,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub A5u8lxu17lWHnL7v1(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub ShowCaseTypeCharts(ByVal e As Foxtable.ControlEventArgs)
         Dim dtt As New Foxtable.DataTableBuilder("业务统计")
         dtt.AddDef("类型", GetType(System.String), 16)
         dtt.AddDef("数量", GetType(System.Int32))
@@ -218,7 +218,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub AHbJU1jDCWrjWBneF(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SwitchIncomeExpenseDirection(ByVal e As Foxtable.ControlEventArgs)
         Dim cbxtype As Foxtable.WinForm.ComboBox = e.Form.Controls("ComboBox1")
         Dim scurr As String
 
@@ -239,7 +239,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub AgvEi4MEXNLME5Jou(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveLawyerAccountEntry(ByVal e As Foxtable.ControlEventArgs)
         Dim r As Row
 
         r = Tables("律师信息.律师个人户").Current
@@ -271,7 +271,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub Ad8gWtgS2D2pLtvrh(ByVal e As Foxtable.TreeViewEventArgs)
+    Public Sub PickRegulationCategory(ByVal e As Foxtable.TreeViewEventArgs)
         ' Only nodes at level 1 fill the category and close the dropdown; clicks on other levels
         ' do nothing.
         If e.Node.Level = 1 Then
@@ -288,7 +288,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub ARdNTsykt1AWekyuU(ByVal e As Foxtable.FormEventArgs)
+    Public Sub LockBookedProcedure(ByVal e As Foxtable.FormEventArgs)
         Dim r As Row
         r = Tables("律师信息.手续领取表").Current
 
@@ -303,19 +303,19 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub AUaZpgX2PYrAvuQdC(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub ClosePasswordRecovery(ByVal e As Foxtable.ControlEventArgs)
         e.Form.Close()
 
     End Sub
 
 
-    Public Sub AQf6AIqaveM7oWLT2(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub FilterCasesByClient(ByVal e As Foxtable.ControlEventArgs)
 
         Tables("案件选择_Table1").Filter = "当事人 like '%" & Replace(e.Form.Controls("TextBox1").text, "'", "''") & "%'"
     End Sub
 
 
-    Public Sub AXvCQ4gZ0W34LKCQh(ByVal e As Foxtable.FormEventArgs)
+    Public Sub InitIncomeExpenseByType(ByVal e As Foxtable.FormEventArgs)
         ' The default range is January 1 of the current year through today.
         e.Form.Controls("DateTimePicker1").value = New DateTime(System.DateTime.Today.Year, 1, 1)
         e.Form.Controls("DateTimePicker2").value = System.DateTime.Today
@@ -330,7 +330,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub A5r5QrfcX1ag7fWRT(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub DeleteCaseRegulation(ByVal e As Foxtable.ControlEventArgs)
         With Tables("案件信息.案例法规库")
             If .Current IsNot Nothing Then
                 ' The row is deleted and saved at once, with no confirmation.
@@ -342,7 +342,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub A58gUuYMmFNIRrTj8(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub DeleteBusinessType(ByVal e As Foxtable.ControlEventArgs)
         With Tables("业务类型")
             If .Current IsNot Nothing Then
                 .Current.Delete()
@@ -352,12 +352,12 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub AFedL89FLIoHj4lv4(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub AddAdvisoryContract(ByVal e As Foxtable.ControlEventArgs)
         Tables("顾问单位.顾问合同").AddNew()
     End Sub
 
 
-    Public Sub AjfvyP4Q8FfvVtALa(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SearchConflicts(ByVal e As Foxtable.ControlEventArgs)
         Dim curname As String
         curname = e.Form.Controls("TextBox1").text
         ' An empty name ends the search before any query runs.
@@ -383,7 +383,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub Az2S5pPy4htbMfh7G(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveWorkflowTemplate(ByVal e As Foxtable.ControlEventArgs)
         ' The template header is saved before its detail rows.
         Tables("工作流程模板").Current.Save()
         DataTables("模板明细").Save()
@@ -391,7 +391,7 @@ Partial Public Module UserCode
     End Sub
 
 
-    Public Sub Aky4Q8Yoj6bIkqSIO(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub AddOpposingParty(ByVal e As Foxtable.ControlEventArgs)
         Tables("案件信息.对方当事人信息").AddNew()
     End Sub
 

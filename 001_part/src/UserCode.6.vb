@@ -4,7 +4,7 @@ Imports Foxtable
 
 Partial Public Module UserCode
 
-    Public Sub AWoKEKeQSlt9jsxQb(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub QueryAdvisoryReport(ByVal e As Foxtable.ControlEventArgs)
         Dim StartDate As Date = e.Form.Controls("DateTimePicker1").value
         Dim EndDate As Date = e.Form.Controls("DateTimePicker2").value
         ' Moves the end to midnight after the chosen day so records on the end day count; since
@@ -148,7 +148,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub Acu0QOoiP0ipf4rvB(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveConsultation(ByVal e As Foxtable.ControlEventArgs)
         ' Checks run in order and the first empty field stops the save, so nothing is written.
         If Tables("咨询记录").Current.Item("当事人") = "" Then
             MessageBox.Show("请输入【当事人】")
@@ -171,7 +171,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AFen6x9dibYtIWsVy(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveLoanCase(ByVal e As Foxtable.ControlEventArgs)
         Dim BusiUnit As String = Tables("顾问单位.贷款案件").Current("贷款方")
         Dim CaseName As String = Tables("顾问单位.贷款案件").Current("案件名称")
 
@@ -191,7 +191,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub Axe274PAhK4cZPEwB(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub BuildCoverLetterReport(ByVal e As Foxtable.ControlEventArgs)
         Dim Indir As String, OutDir As String
 
         Indir = ProjectPath & "Attachments\所涵.docx"
@@ -202,11 +202,11 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AkZfafnGOsG8UzW7a(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CloseConflictSearch(ByVal e As Foxtable.ControlEventArgs)
         e.Form.Close()
     End Sub
 
-    Public Sub AYAM74gP1BPDhT5FR(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub VoidPersonalInvoice(ByVal e As Foxtable.ControlEventArgs)
         Dim InvoiceTable As Foxtable.Table = Tables("律师信息.发票记录")
         ' With no current invoice there is nothing to void.
         If InvoiceTable.Current Is Nothing Then Return
@@ -223,7 +223,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AZUMxu6JOyUQe4rk1(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub DeletePersonalAccountEntry(ByVal e As Foxtable.ControlEventArgs)
         Dim Btable As Foxtable.Table = Tables("律师信息.律师个人户")
         If Btable.Current Is Nothing Then Return
         Dim xResult As DialogResult = MessageBox.Show("你确定要【删除】当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
@@ -238,21 +238,21 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub A3Fuo99spEAuee1ss(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub AddWorkflowTemplate(ByVal e As Foxtable.ControlEventArgs)
         Foxtable.Tables("工作流程模板").AddNew()
         Foxtable.Forms("模板编辑").Open(Int32.MaxValue, Int32.MaxValue)
     End Sub
 
-    Public Sub Ag79vntWG3NAkIE4G(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub AddMatterType(ByVal e As Foxtable.ControlEventArgs)
         Foxtable.Tables("事务类型").AddNew()
     End Sub
 
-    Public Sub AVkTjmfSSNFFNmBpv(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenIncomeExpenseManagement(ByVal e As Foxtable.ControlEventArgs)
         Foxtable.Forms("收支管理").Open(Int32.MaxValue, Int32.MaxValue)
         Foxtable.MainTable = Foxtable.Tables("收支记录")
     End Sub
 
-    Public Sub A0P4O01HDut1cBQEd(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CancelWorkRecordEdit(ByVal e As Foxtable.ControlEventArgs)
         Dim CurrentRow1 As Foxtable.Row
         CurrentRow1 = Foxtable.Tables("顾问单位.工作记录").Current
         ' Discards unsaved edits to the current work record before the form closes.
@@ -261,7 +261,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AhqX8dCnfRR5yZWYo(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveCaseColumnLayout(ByVal e As Foxtable.ControlEventArgs)
         Dim BackStr As String
         BackStr = Foxtable.Tables("案件信息").GetColVisibleWidth()
         ' False replaces any layout saved earlier.
@@ -269,15 +269,15 @@ Partial Public Module UserCode
         MessageBox.Show("列位置已保存!")
     End Sub
 
-    Public Sub AYn8pKMwEUkqPjVUJ(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub AddEditedClientContract(ByVal e As Foxtable.ControlEventArgs)
         Foxtable.Tables("顾问单位.顾问合同").AddNew()
     End Sub
 
-    Public Sub Ac4oRWxxKBkffVGG2(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenInvoiceCaseSelection(ByVal e As Foxtable.ControlEventArgs)
         Foxtable.Forms("案件选择").Open(Int32.MaxValue, Int32.MaxValue)
     End Sub
 
-    Public Sub AzLIDw5cjYXJh1d85(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub ChangeUser(ByVal e As Foxtable.ControlEventArgs)
         Dim UserName As String, Pwd As String, CmpPwd As String, Userid As String, UserCName As String
         UserName = e.Form.Controls("UserName").Value
         ' CmpPwd holds the user group, not a password.
@@ -339,11 +339,11 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub A1ZCyeBN0ECaL16HH(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenUserLawyerSelection(ByVal e As Foxtable.ControlEventArgs)
         Foxtable.Forms("律师选择").Open(Int32.MaxValue, Int32.MaxValue)
     End Sub
 
-    Public Sub ANXwNvEuXXLdBhlyd(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SearchLawyers(ByVal e As Foxtable.ControlEventArgs)
         Dim strTemp As String = e.Form.Controls("TextBox1").text
         ' Any part of the name matches; an empty box clears the filter and loads every lawyer.
         If strTemp <> "" Then
@@ -355,7 +355,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub APC3HKetxYf4t5Vhv(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveFirmAccounts(ByVal e As Foxtable.ControlEventArgs)
         Dim xRow As Foxtable.DataRow
         ' All rows are checked before saving; one empty 账户编号 blocks the save of the whole table.
         For Each xRow In DataTables("律所账户").DataRows
@@ -369,7 +369,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub Ap2SoQ0emaFTh2Fdx(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub ShowCaseCauseChart(ByVal e As Foxtable.ControlEventArgs)
         Dim nYear As Integer = e.Form.Controls("NumericComboBox2").value
         ' The year is an integer, so it goes into the SQL without quotes.
         Dim strSql As String = "select * from 案件信息 where Year(受理日期)=" & nYear

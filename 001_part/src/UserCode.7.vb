@@ -9,7 +9,7 @@ Imports Foxtable
 Partial Public Module UserCode
 
     '用户代码在此处编写
-    Public Sub ARBtxhdR5XSqVsC1n(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveBusinessTypes(ByVal e As Foxtable.ControlEventArgs)
         '验证名称是否为空
         For Each row As Foxtable.DataRow In OO_00oOO.DataTables("业务类型").DataRows
             ' One empty name stops the whole save. Return skips Save, so no row is written.
@@ -23,7 +23,7 @@ Partial Public Module UserCode
         MessageBox.Show("保存成功!")
     End Sub
 
-    Public Sub A4n7Ogdt2lYDd7y5n(ByVal e As Foxtable.FormEventArgs)
+    Public Sub InitIncomeExpenseStatistics(ByVal e As Foxtable.FormEventArgs)
         '窗体加载代码写在此处,请不要修改或删除本行文字!
 
         '默认开始日期为当年第一天，结束日期为今天
@@ -42,14 +42,14 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AxFDiLkJtqudVB6iT(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CancelConsultationEdit(ByVal e As Foxtable.ControlEventArgs)
         Dim Row As Foxtable.Row = OO_00oOO.Tables("咨询记录").Current
         ' Reject drops the unsaved edits on the current row before the form closes.
         Row.Reject()
         e.Form.Close()
     End Sub
 
-    Public Sub AiG1lnXcKsRVCkYS9(ByVal e As Foxtable.ControlKeyEventArgs)
+    Public Sub FilterCasesByClientOnEnter(ByVal e As Foxtable.ControlKeyEventArgs)
         '控件键盘按键事件代码写在此处,请不要修改或删除本行文字!
 
         '在窗体内为按文本框中的【当事人】筛选【案件信息】
@@ -59,14 +59,14 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AIAghwIKCTxyvAsLM(ByVal e As Foxtable.FormEventArgs)
+    Public Sub InitRegulationCategoryTree(ByVal e As Foxtable.FormEventArgs)
 
         Dim tView As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         tView.BuildTree("法规库分类", "上级|名称", "", "")
 
     End Sub
 
-    Public Sub AS1yPvkM8V0QFlT7q(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveCaseProgress(ByVal e As Foxtable.ControlEventArgs)
         '验证案件进展是否为空
         For Each row As Foxtable.Row In OO_00oOO.Tables("案件信息.案件进展").Rows
             ' One empty 案件进展 blocks saving every row of the child table.
@@ -80,13 +80,13 @@ Partial Public Module UserCode
         MessageBox.Show("保存成功!")
     End Sub
 
-    Public Sub AFocfBoYRdE5c7qSI(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub AddContactLog(ByVal e As Foxtable.ControlEventArgs)
         OO_00oOO.Tables("销售机会.联系记录").AddNew()
         ' AddNew makes the new row current, so the contact date goes onto the new record.
         OO_00oOO.Tables("销售机会.联系记录").Current("联系日期") = Date.Today
     End Sub
 
-    Public Sub Ak18d01dQzy7d4MzC(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub DeleteClientParty(ByVal e As Foxtable.ControlEventArgs)
         Dim t As Foxtable.Table = OO_00oOO.Tables("案件信息.当事人信息")
         If t.Current IsNot Nothing Then
             ' The delete reaches the database only through the following Save.
@@ -96,7 +96,7 @@ Partial Public Module UserCode
         t = Nothing
     End Sub
 
-    Public Sub AY1lUUvUtAKmgRQB4(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenLawyerPersonalPage(ByVal e As Foxtable.ControlEventArgs)
         If OO_00oOO.Tables("律师信息").Current IsNot Nothing Then
             OO_00oOO.Forms("律师个人页").Open(Integer.MaxValue, Integer.MaxValue)
         Else
@@ -104,11 +104,11 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub ACUmCFnqTOnujQpYU(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub AddIncomeExpenseType(ByVal e As Foxtable.ControlEventArgs)
         OO_00oOO.Tables("收支类型").AddNew()
     End Sub
 
-    Public Sub Ajna4NphI2HWGKydK(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub DeleteAcceptingAuthority(ByVal e As Foxtable.ControlEventArgs)
         Dim t As Foxtable.Table = OO_00oOO.Tables("受理机关")
         If t.Current IsNot Nothing Then
             t.Current.Delete()
@@ -127,7 +127,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub A4znr90720H5Hu2Jp(ByVal e As Foxtable.TreeViewEventArgs)
+    Public Sub FilterLawLibraryByCategory(ByVal e As Foxtable.TreeViewEventArgs)
         '案例法规库按分类进行筛选
         Dim Filter As String
         Dim Row As Foxtable.DataRow = e.Node.DataRow
@@ -147,12 +147,12 @@ Partial Public Module UserCode
         OO_00oOO.Tables("案例法规库").Filter = Filter
     End Sub
 
-    Public Sub A1uNXx9QWb1pYWigZ(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveEditedClientContracts(ByVal e As Foxtable.ControlEventArgs)
         OO_00oOO.DataTables("顾问合同").Save()
         MessageBox.Show("保存成功!")
     End Sub
 
-    Public Sub AldyjSmoArKIf1yI9(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenUserDataPermission(ByVal e As Foxtable.ControlEventArgs)
         Dim t As Foxtable.WinForm.TreeView = e.Form.Controls("TreeView1")
         Dim tnode As Foxtable.WinForm.TreeNode = t.SelectedNode
         If tnode IsNot Nothing Then
@@ -165,7 +165,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub ACxbqNvZNGlbyLVld(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveWorkRecord(ByVal e As Foxtable.ControlEventArgs)
         Dim stype As String = e.Form.Controls("ComboBox1").text '事务类型
         Dim scontent As String = e.Form.Controls("TextBox3").text '工作内容
         ' The 事务类型 check runs before the 工作内容 check, so only the first missing field is reported.
@@ -180,16 +180,16 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub A4X7qGJeceLatuCMg(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub AddClientParty(ByVal e As Foxtable.ControlEventArgs)
         OO_00oOO.Tables("案件信息.当事人信息").AddNew()
     End Sub
 
-    Public Sub Aw960g9vOUthzxiJ3(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenLawyerManagement(ByVal e As Foxtable.ControlEventArgs)
         OO_00oOO.Forms("律师信息").Open(Integer.MaxValue, Integer.MaxValue)
         OO_00oOO.MainTable = OO_00oOO.Tables("律师信息")
     End Sub
 
-    Public Sub AbXFjCWFcicFzxaIe(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveInvoiceRecord(ByVal e As Foxtable.ControlEventArgs)
 
         ' 发票号 is checked before 收票人, and the row is saved only when both are filled.
         If OO_00oOO.Tables("发票记录").Current.Item("发票号") = "" Then
@@ -204,11 +204,11 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AsKGOkAwyVMdSOZpL(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenLeadLawyerSelection(ByVal e As Foxtable.ControlEventArgs)
         OO_00oOO.Forms("律师选择").Open(Integer.MaxValue, Integer.MaxValue)
     End Sub
 
-    Public Sub A7l3bqYratmdc8ycR(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub DeleteContactLog(ByVal e As Foxtable.ControlEventArgs)
 
         Dim result As DialogResult = MessageBox.Show("确定要删除当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 
@@ -223,13 +223,13 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AiuobNQBd1x1VdHzB(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CancelIncomeExpenseEdit(ByVal e As Foxtable.ControlEventArgs)
         Dim Row As Foxtable.Row = OO_00oOO.Tables("收支记录").Current
         Row.Reject()
         e.Form.Close()
     End Sub
 
-    Public Sub A8ciLzOMeLhtITJ3B(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub QueryIncomeExpenseStatistics(ByVal e As Foxtable.ControlEventArgs)
         Dim StartDate As Date = e.Form.Controls("DateTimePicker1").value    '开始日期
         Dim EndDate As Date = e.Form.Controls("DateTimePicker2").value   '结束日期
 
@@ -263,7 +263,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub A9Q2hklEGQq7tkM5d(ByVal e As Foxtable.FormEventArgs)
+    Public Sub ShowServerSettings(ByVal e As Foxtable.FormEventArgs)
         '查找config文件,读取数据库连接信息
         Dim server As String '服务器名称
         Dim serverport As String '数据库端口
@@ -282,7 +282,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AynRu6hQHjstnuiok(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub DeletePreservation(ByVal e As Foxtable.ControlEventArgs)
         Dim result As DialogResult = MessageBox.Show("确定要删除当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 
         If result = DialogResult.Yes Then
@@ -348,7 +348,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub AEvuitJV7ScxfFAP1(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub FilterCases(ByVal e As Foxtable.ControlEventArgs)
         Dim anpc As String
         Dim anpm As String
         Dim ayear As String = e.Form.Controls("ComboBox1").text
@@ -398,17 +398,17 @@ Partial Public Module UserCode
 
     End Sub
 
-    Public Sub AkcGQgnFPT49IQ9XD(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub CancelLawyerAccountEntry(ByVal e As Foxtable.ControlEventArgs)
         Dim Row As Foxtable.Row = OO_00oOO.Tables("律师信息.律师个人户").Current
         Row.Reject()
         e.Form.Close()
     End Sub
 
-    Public Sub AgeYBjfFzSNU1PaM6(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub OpenTemplateEditor(ByVal e As Foxtable.ControlEventArgs)
         OO_00oOO.Forms("模板编辑").Open(Integer.MaxValue, Integer.MaxValue)
     End Sub
 
-    Public Sub A329H32ReAs4St74I(ByVal e As Foxtable.FormEventArgs)
+    Public Sub LockProcessedAccountEntry(ByVal e As Foxtable.FormEventArgs)
         Dim Row As Foxtable.Row = OO_00oOO.Tables("律师信息.律师个人户").Current
         ' Processed records become read-only. The edit buttons are disabled and the row is locked.
         If Row("状态") = "已处理" Then
@@ -418,7 +418,7 @@ Partial Public Module UserCode
         End If
     End Sub
 
-    Public Sub APINkqBhsDCZgwHve(ByVal e As Foxtable.ControlEventArgs)
+    Public Sub SaveServerSettings(ByVal e As Foxtable.ControlEventArgs)
         ' Values are saved as typed, even when empty. An empty value is later treated as unset
         ' when the form loads.
         ProjectConfig.SaveConfigValue("server", e.Form.Controls("TextBox1").text)
