@@ -4,40 +4,40 @@ Imports Foxtable
 Partial Public Module UserCode
 
     Sub AddUser(ByVal e As Foxtable.ControlEventArgs)
-        Dim username, username2, pass, userid, name1 As String
-        userid = e.Form.Controls("UserName").Value
-        username = e.Form.Controls("UserGroup").Value
-        username2 = e.Form.Controls("PassWord").Value
-        pass = e.Form.Controls("userid").Value
-        name1 = e.Form.Controls("name").Value
+        Dim UserGroup, Pwd, Userid, UserName, UserCName As String
+        UserName = e.Form.Controls("UserName").Value
+        UserGroup = e.Form.Controls("UserGroup").Value
+        Pwd = e.Form.Controls("PassWord").Value
+        Userid = e.Form.Controls("userid").Value
+        UserCName = e.Form.Controls("name").Value
         Dim cmd As New SQLCommand
         Dim dt As Foxtable.DataTable
-        If username2 = "" Then
-            username2 = "888"
+        If Pwd = "" Then
+            Pwd = "888"
         End If
 
         cmd.ConnectionName = "sqldb"
-        If userid = "" OrElse username = "" Then
+        If UserName = "" OrElse UserGroup = "" Then
             MessageBox.Show("请输入用户名和用户分组!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         Else
-            If pass = "" Then
+            If Userid = "" Then
                 MessageBox.Show("请选择律师编号!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Exit Sub
             End If
             cmd.CommandText = " Select Count(*) From {Users} Where Name = ?"
-            cmd.Parameters.Add("@Name", userid)
+            cmd.Parameters.Add("@Name", UserName)
             If cmd.ExecuteScalar > 0 Then
                 MessageBox.Show("增加用户失败,存在同名用户!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Exit Sub
             End If
             cmd.Parameters.Clear()
             cmd.CommandText = "Insert Into {Users} ([Name],[Group],[Password],[userid],[username]) Values (?,?,?,?,?)"
-            cmd.Parameters.Add("@Name", userid)
-            cmd.Parameters.Add("@Group", username)
-            cmd.Parameters.Add("@Password", EncryptText(username2, "<ENCRYPTION_KEY>", "<ENCRYPTION_IV>"))
-            cmd.Parameters.Add("@userid", pass)
-            cmd.Parameters.Add("@username", name1)
+            cmd.Parameters.Add("@Name", UserName)
+            cmd.Parameters.Add("@Group", UserGroup)
+            cmd.Parameters.Add("@Password", EncryptText(Pwd, "<ENCRYPTION_KEY>", "<ENCRYPTION_IV>"))
+            cmd.Parameters.Add("@userid", Userid)
+            cmd.Parameters.Add("@username", UserCName)
             If cmd.ExecuteNonQuery = 1 Then
                 If Forms.Item("用户管理").Opened Then
                     cmd.Parameters.Clear()

@@ -278,10 +278,9 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub ChangeUser(ByVal e As Foxtable.ControlEventArgs)
-        Dim UserName As String, Pwd As String, CmpPwd As String, Userid As String, UserCName As String
+        Dim UserName As String, Pwd As String, UserGroup As String, Userid As String, UserCName As String
         UserName = e.Form.Controls("UserName").Value
-        ' CmpPwd holds the user group, not a password.
-        CmpPwd = e.Form.Controls("UserGroup").Value
+        UserGroup = e.Form.Controls("UserGroup").Value
         Pwd = e.Form.Controls("PassWord").Value
         Userid = e.Form.Controls("userid").Value
         UserCName = e.Form.Controls("name").Value
@@ -290,13 +289,13 @@ Partial Public Module UserCode
         ' The old user name is the last "-" part of the form title; for example, "修改用户-abc" gives
         ' "abc".
         Dim TitleParts As String() = e.Form.Text.Split("-"c)
-        Dim CmpUsername As String = TitleParts(TitleParts.Length - 1)
+        Dim OldUserName As String = TitleParts(TitleParts.Length - 1)
         ' TextBox1 holds the old group, which the WHERE clause matches together with the old name.
-        Dim strTemp As String = e.Form.Controls("TextBox1").text
+        Dim OldGroup As String = e.Form.Controls("TextBox1").text
 
         xCmd.ConnectionName = "sqldb"
 
-        If UserName = "" OrElse CmpPwd = "" Then
+        If UserName = "" OrElse UserGroup = "" Then
             MessageBox.Show("请输入用户名和用户分组!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End If
@@ -308,7 +307,7 @@ Partial Public Module UserCode
 
         ' The duplicate check runs only when the name changes, so a user keeping its name does not
         ' match itself.
-        If UserName <> CmpUsername Then
+        If UserName <> OldUserName Then
             xCmd.CommandText = "Select Count(*) From {Users} Where Name = '" & Replace(UserName, "'", "''") & "'"
             If xCmd.ExecuteScalar > 0 Then
                 MessageBox.Show("修改用户失败,存在同名用户!", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -317,8 +316,8 @@ Partial Public Module UserCode
         End If
 
 
-        xCmd.CommandText = "Update {Users} Set [Name] = '" & Replace(UserName, "'", "''") & "',[Group] = '" & Replace(CmpPwd, "'", "''")
-        xCmd.CommandText &= "', [Password] = '" & EncryptText(Pwd, "YOUR_ENCRYPTION_KEY", "YOUR_ENCRYPTION_KEY") & "',[userid]='" & Replace(Userid, "'", "''") & "',[username]='" & Replace(UserCName, "'", "''") & "' Where [Name]= '" & Replace(CmpUsername, "'", "''") & "' and [Group]='" & Replace(strTemp, "'", "''") & "'"
+        xCmd.CommandText = "Update {Users} Set [Name] = '" & Replace(UserName, "'", "''") & "',[Group] = '" & Replace(UserGroup, "'", "''")
+        xCmd.CommandText &= "', [Password] = '" & EncryptText(Pwd, "YOUR_ENCRYPTION_KEY", "YOUR_ENCRYPTION_KEY") & "',[userid]='" & Replace(Userid, "'", "''") & "',[username]='" & Replace(UserCName, "'", "''") & "' Where [Name]= '" & Replace(OldUserName, "'", "''") & "' and [Group]='" & Replace(OldGroup, "'", "''") & "'"
 
         ' Any count other than exactly one row is reported as failure.
         If xCmd.ExecuteNonQuery = 1 Then
