@@ -43,7 +43,7 @@ Partial Public Module UserCode
         '创建内存表
         btb.Build(False)
         Dim NewDataTable As Foxtable.DataTable
-        NewDataTable = OO_00oOO.DataTables("综合统计")
+        NewDataTable = DataTables("综合统计")
 
         '添加新行并写入数据
         Dim NewRow As DataRow = NewDataTable.AddNew(1)
@@ -71,7 +71,7 @@ Partial Public Module UserCode
         Next
 
 
-        Dim t As Foxtable.Table = OO_00oOO.Tables("综合统计")
+        Dim t As Foxtable.Table = Tables("综合统计")
         Dim chartControl As Chart = e.Form.Controls("Chart1") ' 获取控件
         chartControl.DataSource = "综合统计" ' 设置数据源
         Dim series As ChartSeries
@@ -114,12 +114,12 @@ Partial Public Module UserCode
         ' An empty box leaves f as Nothing, which clears the filter and shows all units. The % on
         ' both sides matches the text anywhere in the name.
         If sf <> "" Then f = "单位名称 like '%" & Replace(sf, "'", "''") & "%'"
-        OO_00oOO.Tables("顾问单位").Filter = f
+        Tables("顾问单位").Filter = f
     End Sub
 #End Region
 #Region "律师信息"
     Public Sub PreviousLawyer(ByVal e As ControlEventArgs) '插入前撤销新增
-        Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息")
+        Dim t As Foxtable.Table = Tables("律师信息")
         ' Only a row still in the Detached state, a new row not yet added to the table, is
         ' abandoned by stepping the position back one. Existing rows are left untouched.
         If Not t.Current Is Nothing AndAlso t.Current.DataRow.RowState = Foxtable.DataRowState.Detached Then
@@ -134,34 +134,34 @@ Partial Public Module UserCode
 
         ' The checks run in order and only the first missing field is reported. The row is saved
         ' and the form closed only after all checks pass.
-        If OO_00oOO.Tables("收支记录").Current("收支类型") = "" Then
+        If Tables("收支记录").Current("收支类型") = "" Then
             MessageBox.Show("请选择【收支类型】")
-        ElseIf OO_00oOO.Tables("收支记录").Current("经办人") = "" Then
+        ElseIf Tables("收支记录").Current("经办人") = "" Then
             MessageBox.Show("请输入【经办人】")
-        ElseIf OO_00oOO.Tables("收支记录").Current("律所账户") = "" Then
+        ElseIf Tables("收支记录").Current("律所账户") = "" Then
             MessageBox.Show("请输入【律所账户】")
         Else
             ' The amount for the chosen direction must be present and greater than zero. When 收支方向
             ' is neither 收入 nor 支出, no amount is checked.
-            If OO_00oOO.Tables("收支记录").Current("收支方向") = "收入" Then
-                If OO_00oOO.Tables("收支记录").Current.IsNull("收入金额") Then
+            If Tables("收支记录").Current("收支方向") = "收入" Then
+                If Tables("收支记录").Current.IsNull("收入金额") Then
                     MessageBox.Show("请输入【收入金额】!")
                     Exit Sub
-                ElseIf OO_00oOO.Tables("收支记录").Current("收入金额") <= 0 Then
+                ElseIf Tables("收支记录").Current("收入金额") <= 0 Then
                     MessageBox.Show("请输入【收入金额】!")
                     Exit Sub
                 End If
-            ElseIf OO_00oOO.Tables("收支记录").Current("收支方向") = "支出" Then
-                If OO_00oOO.Tables("收支记录").Current.IsNull("支出金额") Then
+            ElseIf Tables("收支记录").Current("收支方向") = "支出" Then
+                If Tables("收支记录").Current.IsNull("支出金额") Then
                     MessageBox.Show("请输入【支出金额】!")
                     Exit Sub
-                ElseIf OO_00oOO.Tables("收支记录").Current("支出金额") <= 0 Then
+                ElseIf Tables("收支记录").Current("支出金额") <= 0 Then
                     MessageBox.Show("请输入【支出金额】!")
                     Exit Sub
                 End If
             End If
 
-            OO_00oOO.Tables("收支记录").Current.Save()
+            Tables("收支记录").Current.Save()
             MessageBox.Show("保存成功!")
             e.Form.Close()
         End If
@@ -170,7 +170,7 @@ Partial Public Module UserCode
 #Region "收支记录.记账"
     Public Sub DeleteLawyerAccountEntry(ByVal e As ControlEventArgs) '按钮单击
 
-        Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息.律师个人户")
+        Dim t As Foxtable.Table = Tables("律师信息.律师个人户")
         If Not t.Current Is Nothing Then
             Dim r = MessageBox.Show("你确定要【删除】当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             If r = System.Windows.Forms.DialogResult.Yes Then
@@ -188,7 +188,7 @@ Partial Public Module UserCode
 #Region "刪除律师信息"
     Public Sub DeleteLawyer(ByVal e As ControlEventArgs) '刪除律师
 
-        Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息")
+        Dim t As Foxtable.Table = Tables("律师信息")
         If Not t.Current Is Nothing Then t.Current.Delete()
         t = Nothing
 
@@ -201,12 +201,12 @@ Partial Public Module UserCode
 #End Region
 #Region "案号删除"
     Public Sub DeleteOpposingParty(ByVal e As ControlEventArgs) '按钮单击
-        Dim t As Foxtable.Table = OO_00oOO.Tables("案件信息.对方当事人信息")
+        Dim t As Foxtable.Table = Tables("案件信息.对方当事人信息")
         If Not t.Current Is Nothing Then
             t.Current.Delete()
             ' This deletion is written to the database at once. The lawyer deletion above calls no
             ' Save.
-            OO_00oOO.Tables("案件信息.对方当事人信息").Save()
+            Tables("案件信息.对方当事人信息").Save()
 
         End If
         t = Nothing
@@ -217,13 +217,13 @@ Partial Public Module UserCode
     Public Sub SaveMatterTypes(ByVal e As ControlEventArgs) '按钮单击
 
         ' One blank 类型名称 aborts the whole save, so no row is written.
-        For Each dr As DataRow In OO_00oOO.DataTables("事务类型").DataRows
+        For Each dr As DataRow In DataTables("事务类型").DataRows
             If dr("类型名称") = "" Then
                 MessageBox.Show("名称不允许为空!")
                 Exit Sub
             End If
         Next
-        OO_00oOO.DataTables("事务类型").Save
+        DataTables("事务类型").Save
 
         MessageBox.Show("保存成功!")
     End Sub
@@ -233,17 +233,17 @@ Partial Public Module UserCode
 
         ' The filter is applied only while 案件编辑new is open. It shows the case numbers of the
         ' current case's lead lawyer, largest first.
-        If OO_00oOO.Forms("案件编辑new").Opened Then
-            Dim dr As Foxtable.Row = OO_00oOO.Tables("律师信息.案件信息").Current
-            OO_00oOO.Tables("案号视图").Filter = "律师编号='" & dr("主办律师") & "'"
-            OO_00oOO.Tables("案号视图").Sort = "案件编号 desc"
+        If Forms("案件编辑new").Opened Then
+            Dim dr As Foxtable.Row = Tables("律师信息.案件信息").Current
+            Tables("案号视图").Filter = "律师编号='" & dr("主办律师") & "'"
+            Tables("案号视图").Sort = "案件编号 desc"
         End If
     End Sub
 #End Region
 #Region "发票作废"
     Public Sub VoidLawyerInvoice(ByVal e As ControlEventArgs) '按钮单击
 
-        Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息.发票记录")
+        Dim t As Foxtable.Table = Tables("律师信息.发票记录")
         If Not t.Current Is Nothing Then
             Dim r = MessageBox.Show("你确定要【作废】当前发票?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             If r = System.Windows.Forms.DialogResult.Yes Then
@@ -266,7 +266,7 @@ Partial Public Module UserCode
         '显示对话框
         If dlg.ShowDialog = DialogResult.OK Then
             '获取表格对象
-            Dim dt As Foxtable.Table = OO_00oOO.Tables("顾问单位.工作记录")
+            Dim dt As Foxtable.Table = Tables("顾问单位.工作记录")
 
             '创建XLS工作簿对象，并获取第1个工作表
             Dim book As New Foxtable.XLS.Book
@@ -303,7 +303,7 @@ Partial Public Module UserCode
 #Region "放弃修改"
     Public Sub CancelAdvisoryClientEdit(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
-        Dim dr As Foxtable.Row = OO_00oOO.Tables("顾问单位").Current
+        Dim dr As Foxtable.Row = Tables("顾问单位").Current
         ' Discards unsaved edits to the current unit before the form closes.
         dr.Reject()
         e.Form.Close()
@@ -337,7 +337,7 @@ Partial Public Module UserCode
         '显示对话框
         If dlg.ShowDialog = DialogResult.OK Then
             '获取表格对象
-            Dim dt As Foxtable.Table = OO_00oOO.Tables("顾问报表_Table1")
+            Dim dt As Foxtable.Table = Tables("顾问报表_Table1")
 
             '创建XLS工作簿对象，并获取第1个工作表
             Dim book As New Foxtable.XLS.Book
@@ -370,7 +370,7 @@ Partial Public Module UserCode
 
 #Region "费用保存"
     Public Sub SaveLawyerFeeEntry(ByVal e As ControlEventArgs) '按钮单击
-        Dim dr As Foxtable.Row = OO_00oOO.Tables("律师信息.律师个人户").Current
+        Dim dr As Foxtable.Row = Tables("律师信息.律师个人户").Current
         If dr("费用类别") = "" Then
             MessageBox.Show("请输入【费用类别】")
         ElseIf dr("方向") = "" Then
@@ -388,8 +388,8 @@ Partial Public Module UserCode
             dr.Save()
             ' The commission details are saved together with the fee entry, then the case check
             ' marks are cleared for the next entry.
-            OO_00oOO.Tables("律师信息.律师个人户.提成明细").Save()
-            OO_00oOO.Tables("律师信息.案件信息").ClearCheckedRows()
+            Tables("律师信息.律师个人户.提成明细").Save()
+            Tables("律师信息.案件信息").ClearCheckedRows()
             MessageBox.Show("保存成功")
         End If
     End Sub
@@ -404,7 +404,7 @@ Partial Public Module UserCode
         '显示对话框
         If dlg.ShowDialog = DialogResult.OK Then
             '获取表格对象
-            Dim dt As Foxtable.Table = OO_00oOO.Tables("顾问单位.工作记录")
+            Dim dt As Foxtable.Table = Tables("顾问单位.工作记录")
 
             '创建XLS工作簿对象，并获取第1个工作表
             Dim book As New Foxtable.XLS.Book
@@ -455,11 +455,11 @@ Partial Public Module UserCode
         ' UserName is the lookup key, so an existing user's row is updated and a new row is added
         ' only when no match is found. Quotes are doubled so a name containing an apostrophe
         ' cannot break the filter.
-        Dim dr As DataRow = OO_00oOO.DataTables("userdata").Find("UserName='" & Replace(username, "'", "''") & "'", "", 0)
+        Dim dr As DataRow = DataTables("userdata").Find("UserName='" & Replace(username, "'", "''") & "'", "", 0)
         If Not dr Is Nothing Then
             dr("dataqx") = strqx
         Else
-            dr = OO_00oOO.DataTables("userdata").AddNew(1)
+            dr = DataTables("userdata").AddNew(1)
             dr("UserName") = username
             dr("dataqx") = strqx
         End If
@@ -470,14 +470,14 @@ Partial Public Module UserCode
 #Region "开启律所账户"
     Public Sub AddFirmAccount(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
-        OO_00oOO.Tables("律所账户").AddNew()
+        Tables("律所账户").AddNew()
 
     End Sub
 #End Region
 #Region "案件信息.删除案件"
     Public Sub DeleteLawyerCase(ByVal e As Foxtable.ControlEventArgs) '按钮单击
 
-        Dim t As Foxtable.Table = OO_00oOO.Tables("律师信息.案件信息")
+        Dim t As Foxtable.Table = Tables("律师信息.案件信息")
         If Not t.Current Is Nothing Then
             Dim r = MessageBox.Show("你确定要【删除】当前案件?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             If r = System.Windows.Forms.DialogResult.Yes Then
@@ -488,20 +488,20 @@ Partial Public Module UserCode
     End Sub
 #End Region
     Public Sub DeleteIncomeExpenseType(ByVal e As ControlEventArgs) '刪除收支类型
-        Dim t As Foxtable.Table = OO_00oOO.Tables("收支类型")
-        If Not t.Current Is Nothing Then t.Current.Delete() : OO_00oOO.DataTables("收支类型").Save()
+        Dim t As Foxtable.Table = Tables("收支类型")
+        If Not t.Current Is Nothing Then t.Current.Delete() : DataTables("收支类型").Save()
         t = Nothing
     End Sub
 
     Public Sub OpenFirmAccounts(ByVal e As ControlEventArgs) '开户行
 
-        OO_00oOO.Forms("律所账户").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("律所账户").Open(Integer.MaxValue, Integer.MaxValue)
 
     End Sub
 
 #Region "取消修改"
     Public Sub CancelProcedureEdit(ByVal e As Foxtable.ControlEventArgs) '按钮单击
-        Dim dr As Foxtable.Row = OO_00oOO.Tables("律师信息.手续领取表").Current
+        Dim dr As Foxtable.Row = Tables("律师信息.手续领取表").Current
         dr.Reject()
         e.Form.Close()
 
@@ -528,7 +528,7 @@ Partial Public Module UserCode
         bt.Filter = "发生日期>=#" & d1 & "# and 发生日期<=#" & d2 & "#"
 
         ' Each query replaces the table's data source with a freshly built result.
-        OO_00oOO.Tables("收支统计1_Table1").DataSource = bt.BuildDataSource()
+        Tables("收支统计1_Table1").DataSource = bt.BuildDataSource()
     End Sub
 #End Region
 

@@ -11,7 +11,7 @@ Partial Public Module UserCode
     '用户代码在此处编写
     Public Sub SaveBusinessTypes(ByVal e As Foxtable.ControlEventArgs)
         '验证名称是否为空
-        For Each row As Foxtable.DataRow In OO_00oOO.DataTables("业务类型").DataRows
+        For Each row As Foxtable.DataRow In DataTables("业务类型").DataRows
             ' One empty name stops the whole save. Return skips Save, so no row is written.
             If row("业务名称") = "" Then
                 MessageBox.Show("名称不允许为空!")
@@ -19,7 +19,7 @@ Partial Public Module UserCode
             End If
         Next
 
-        OO_00oOO.DataTables("业务类型").Save()
+        DataTables("业务类型").Save()
         MessageBox.Show("保存成功!")
     End Sub
 
@@ -35,15 +35,15 @@ Partial Public Module UserCode
 
         ' Only records inside the default date range are loaded, which is from the start of the
         ' current year through today.
-        OO_00oOO.DataTables("收支记录").LoadFilter = "发生日期>=#" & sdate & "# and 发生日期<=#" & edate & "#"
-        OO_00oOO.DataTables("收支记录").Load(True, Nothing)
+        DataTables("收支记录").LoadFilter = "发生日期>=#" & sdate & "# and 发生日期<=#" & edate & "#"
+        DataTables("收支记录").Load(True, Nothing)
         ' Newest records are shown first.
-        OO_00oOO.Tables("收支记录").Sort = "发生日期 DESC"
+        Tables("收支记录").Sort = "发生日期 DESC"
 
     End Sub
 
     Public Sub CancelConsultationEdit(ByVal e As Foxtable.ControlEventArgs)
-        Dim Row As Foxtable.Row = OO_00oOO.Tables("咨询记录").Current
+        Dim Row As Foxtable.Row = Tables("咨询记录").Current
         ' Reject drops the unsaved edits on the current row before the form closes.
         Row.Reject()
         e.Form.Close()
@@ -54,7 +54,7 @@ Partial Public Module UserCode
 
         '在窗体内为按文本框中的【当事人】筛选【案件信息】
         If CType(e, System.Windows.Forms.KeyEventArgs).KeyCode = Keys.Enter Then
-            OO_00oOO.Tables("案件选择_Table1").Filter = "当事人 like '%" & CStr(e.Form.Controls("TextBox1").text).Replace("'", "''") & "%'"
+            Tables("案件选择_Table1").Filter = "当事人 like '%" & CStr(e.Form.Controls("TextBox1").text).Replace("'", "''") & "%'"
         End If
 
     End Sub
@@ -68,7 +68,7 @@ Partial Public Module UserCode
 
     Public Sub SaveCaseProgress(ByVal e As Foxtable.ControlEventArgs)
         '验证案件进展是否为空
-        For Each row As Foxtable.Row In OO_00oOO.Tables("案件信息.案件进展").Rows
+        For Each row As Foxtable.Row In Tables("案件信息.案件进展").Rows
             ' One empty 案件进展 blocks saving every row of the child table.
             If row("案件进展") = "" Then
                 MessageBox.Show("案件进展不允许为空!")
@@ -76,43 +76,43 @@ Partial Public Module UserCode
             End If
         Next
 
-        OO_00oOO.Tables("案件信息.案件进展").Save()
+        Tables("案件信息.案件进展").Save()
         MessageBox.Show("保存成功!")
     End Sub
 
     Public Sub AddContactLog(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.Tables("销售机会.联系记录").AddNew()
+        Tables("销售机会.联系记录").AddNew()
         ' AddNew makes the new row current, so the contact date goes onto the new record.
-        OO_00oOO.Tables("销售机会.联系记录").Current("联系日期") = Date.Today
+        Tables("销售机会.联系记录").Current("联系日期") = Date.Today
     End Sub
 
     Public Sub DeleteClientParty(ByVal e As Foxtable.ControlEventArgs)
-        Dim t As Foxtable.Table = OO_00oOO.Tables("案件信息.当事人信息")
+        Dim t As Foxtable.Table = Tables("案件信息.当事人信息")
         If t.Current IsNot Nothing Then
             ' The delete reaches the database only through the following Save.
             t.Current.Delete()
-            OO_00oOO.Tables("案件信息.当事人信息").Save()
+            Tables("案件信息.当事人信息").Save()
         End If
         t = Nothing
     End Sub
 
     Public Sub OpenLawyerPersonalPage(ByVal e As Foxtable.ControlEventArgs)
-        If OO_00oOO.Tables("律师信息").Current IsNot Nothing Then
-            OO_00oOO.Forms("律师个人页").Open(Integer.MaxValue, Integer.MaxValue)
+        If Tables("律师信息").Current IsNot Nothing Then
+            Forms("律师个人页").Open(Integer.MaxValue, Integer.MaxValue)
         Else
             MessageBox.Show("请选择一位律师")
         End If
     End Sub
 
     Public Sub AddIncomeExpenseType(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.Tables("收支类型").AddNew()
+        Tables("收支类型").AddNew()
     End Sub
 
     Public Sub DeleteAcceptingAuthority(ByVal e As Foxtable.ControlEventArgs)
-        Dim t As Foxtable.Table = OO_00oOO.Tables("受理机关")
+        Dim t As Foxtable.Table = Tables("受理机关")
         If t.Current IsNot Nothing Then
             t.Current.Delete()
-            OO_00oOO.DataTables("受理机关").Save()
+            DataTables("受理机关").Save()
         End If
         t = Nothing
     End Sub
@@ -144,11 +144,11 @@ Partial Public Module UserCode
         End If
         ' Filter is assigned only for level-1 nodes. For "显示所有行", level 0 and level 2 it stays
         ' Nothing, so this line removes the filter and shows every row.
-        OO_00oOO.Tables("案例法规库").Filter = Filter
+        Tables("案例法规库").Filter = Filter
     End Sub
 
     Public Sub SaveEditedClientContracts(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.DataTables("顾问合同").Save()
+        DataTables("顾问合同").Save()
         MessageBox.Show("保存成功!")
     End Sub
 
@@ -158,7 +158,7 @@ Partial Public Module UserCode
         If tnode IsNot Nothing Then
             '判断选节点等级
             If t.SelectedNode.Level > 0 Then
-                OO_00oOO.Forms("数据权限").Open(Integer.MaxValue, Integer.MaxValue)
+                Forms("数据权限").Open(Integer.MaxValue, Integer.MaxValue)
             End If
         Else
             MessageBox.Show("请选择用户!")
@@ -174,30 +174,30 @@ Partial Public Module UserCode
         ElseIf scontent = "" Then
             MessageBox.Show("请输入【工作内容】!")
         Else
-            OO_00oOO.Tables("顾问单位.工作记录").Current.Save()
+            Tables("顾问单位.工作记录").Current.Save()
             MessageBox.Show("保存成功!")
             e.Form.Close()
         End If
     End Sub
 
     Public Sub AddClientParty(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.Tables("案件信息.当事人信息").AddNew()
+        Tables("案件信息.当事人信息").AddNew()
     End Sub
 
     Public Sub OpenLawyerManagement(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.Forms("律师信息").Open(Integer.MaxValue, Integer.MaxValue)
-        OO_00oOO.MainTable = OO_00oOO.Tables("律师信息")
+        Forms("律师信息").Open(Integer.MaxValue, Integer.MaxValue)
+        MainTable = Tables("律师信息")
     End Sub
 
     Public Sub SaveInvoiceRecord(ByVal e As Foxtable.ControlEventArgs)
 
         ' 发票号 is checked before 收票人, and the row is saved only when both are filled.
-        If OO_00oOO.Tables("发票记录").Current.Item("发票号") = "" Then
+        If Tables("发票记录").Current.Item("发票号") = "" Then
             MessageBox.Show("请输入【发票号】")
-        ElseIf OO_00oOO.Tables("发票记录").Current.Item("收票人") = "" Then
+        ElseIf Tables("发票记录").Current.Item("收票人") = "" Then
             MessageBox.Show("请输入【收票人】")
         Else
-            OO_00oOO.Tables("发票记录").Current.Save()
+            Tables("发票记录").Current.Save()
             MessageBox.Show("保存成功!")
             e.Form.Close()
         End If
@@ -205,7 +205,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub OpenLeadLawyerSelection(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.Forms("律师选择").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("律师选择").Open(Integer.MaxValue, Integer.MaxValue)
     End Sub
 
     Public Sub DeleteContactLog(ByVal e As Foxtable.ControlEventArgs)
@@ -213,10 +213,10 @@ Partial Public Module UserCode
         Dim result As DialogResult = MessageBox.Show("确定要删除当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 
         If result = DialogResult.Yes Then
-            Dim t As Foxtable.Table = OO_00oOO.Tables("销售机会.联系记录")
+            Dim t As Foxtable.Table = Tables("销售机会.联系记录")
             If t.Current IsNot Nothing Then
                 t.Current.Delete()
-                OO_00oOO.Tables("销售机会.联系记录").Save()
+                Tables("销售机会.联系记录").Save()
             End If
             t = Nothing
         End If
@@ -224,7 +224,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub CancelIncomeExpenseEdit(ByVal e As Foxtable.ControlEventArgs)
-        Dim Row As Foxtable.Row = OO_00oOO.Tables("收支记录").Current
+        Dim Row As Foxtable.Row = Tables("收支记录").Current
         Row.Reject()
         e.Form.Close()
     End Sub
@@ -259,7 +259,7 @@ Partial Public Module UserCode
         builder.Filter = "发生日期>=#" & StartDate & "# and 发生日期<=#" & EndDate & "#"
 
         '将数据源填入子窗体中的表控件
-        OO_00oOO.Tables("收支统计_Table1").DataSource = builder.BuildDataSource()
+        Tables("收支统计_Table1").DataSource = builder.BuildDataSource()
 
     End Sub
 
@@ -286,7 +286,7 @@ Partial Public Module UserCode
         Dim result As DialogResult = MessageBox.Show("确定要删除当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 
         If result = DialogResult.Yes Then
-            Dim t As Foxtable.Table = OO_00oOO.Tables("案件信息.保全信息")
+            Dim t As Foxtable.Table = Tables("案件信息.保全信息")
             If t.Current IsNot Nothing Then
                 t.Current.Delete()
                 t.Save()
@@ -391,25 +391,25 @@ Partial Public Module UserCode
             ' Each clause starts with "and ", so cutting the first three characters leaves a
             ' leading space and a valid expression. For example, "and [案号] Like '%A%' " becomes "
             ' [案号] Like '%A%' ".
-            OO_00oOO.Tables("案件信息").Filter = filter.Substring(3, filter.Length - 3)
+            Tables("案件信息").Filter = filter.Substring(3, filter.Length - 3)
         Else
-            OO_00oOO.Tables("案件信息").Filter = ""
+            Tables("案件信息").Filter = ""
         End If
 
     End Sub
 
     Public Sub CancelLawyerAccountEntry(ByVal e As Foxtable.ControlEventArgs)
-        Dim Row As Foxtable.Row = OO_00oOO.Tables("律师信息.律师个人户").Current
+        Dim Row As Foxtable.Row = Tables("律师信息.律师个人户").Current
         Row.Reject()
         e.Form.Close()
     End Sub
 
     Public Sub OpenTemplateEditor(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.Forms("模板编辑").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("模板编辑").Open(Integer.MaxValue, Integer.MaxValue)
     End Sub
 
     Public Sub LockProcessedAccountEntry(ByVal e As Foxtable.FormEventArgs)
-        Dim Row As Foxtable.Row = OO_00oOO.Tables("律师信息.律师个人户").Current
+        Dim Row As Foxtable.Row = Tables("律师信息.律师个人户").Current
         ' Processed records become read-only. The edit buttons are disabled and the row is locked.
         If Row("状态") = "已处理" Then
             e.Form.Controls("Button1").enabled = False

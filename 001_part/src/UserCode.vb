@@ -11,7 +11,7 @@ Partial Public Module UserCode
     Public Sub OpenServerSettings_Click(ByVal e As Foxtable.ControlEventArgs)
 
 
-        OO_00oOO.Forms("服务器设置").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("服务器设置").Open(Integer.MaxValue, Integer.MaxValue)
     End Sub
 
     Public Sub CloseForm_Click(ByVal e As Foxtable.ControlEventArgs)
@@ -26,22 +26,22 @@ Partial Public Module UserCode
         Dim tempfile, templatefile As String
 
 
-        If OO_00oOO.Tables("律师信息.手续领取表").Current("手续类别") = "民事" Then
-            templatefile = OO_00oOO.ProjectPath + "Attachments\" + "民事案件委托合同.docx"
-            tempfile = OO_00oOO.ProjectPath + "Reports\" + "民事委托合同.doc"
-        ElseIf OO_00oOO.Tables("律师信息.手续领取表").Current("手续类别") = "刑事" Then
-            templatefile = OO_00oOO.ProjectPath + "Attachments\" + "刑事案件委托合同.docx"
-            tempfile = OO_00oOO.ProjectPath + "Reports\" + "刑事委托合同.doc"
-        ElseIf OO_00oOO.Tables("律师信息.手续领取表").Current("手续类别") = "法律顾问" Then
-            templatefile = OO_00oOO.ProjectPath + "Attachments\" + "法律顾问合同.docx"
-            tempfile = OO_00oOO.ProjectPath + "Reports\" + "法律顾问合同.doc"
+        If Tables("律师信息.手续领取表").Current("手续类别") = "民事" Then
+            templatefile = ProjectPath + "Attachments\" + "民事案件委托合同.docx"
+            tempfile = ProjectPath + "Reports\" + "民事委托合同.doc"
+        ElseIf Tables("律师信息.手续领取表").Current("手续类别") = "刑事" Then
+            templatefile = ProjectPath + "Attachments\" + "刑事案件委托合同.docx"
+            tempfile = ProjectPath + "Reports\" + "刑事委托合同.doc"
+        ElseIf Tables("律师信息.手续领取表").Current("手续类别") = "法律顾问" Then
+            templatefile = ProjectPath + "Attachments\" + "法律顾问合同.docx"
+            tempfile = ProjectPath + "Reports\" + "法律顾问合同.doc"
         Else
             MessageBox.Show("手续类别须为民事、刑事或法律顾问!")
             Exit Sub
         End If
 
 
-        Dim r As New WordReport(OO_00oOO.Tables("律师信息.手续领取表"), templatefile, tempfile)
+        Dim r As New WordReport(Tables("律师信息.手续领取表"), templatefile, tempfile)
 
         r.Build()
 
@@ -49,7 +49,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub CancelWorkflowTemplate_Click(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.Tables("工作流程模板").Current.Reject()
+        Tables("工作流程模板").Current.Reject()
         e.Form.Close()
     End Sub
 
@@ -60,14 +60,14 @@ Partial Public Module UserCode
         d1 = e.Form.Controls("DateTimePicker1").value
         d2 = e.Form.Controls("DateTimePicker2").value
 
-        OO_00oOO.DataTables("收支记录").LoadFilter = "发生日期>=#" & d1 & "# and 发生日期<=#" & d2 & "#"
-        OO_00oOO.DataTables("收支记录").Load()
+        DataTables("收支记录").LoadFilter = "发生日期>=#" & d1 & "# and 发生日期<=#" & d2 & "#"
+        DataTables("收支记录").Load()
 
-        OO_00oOO.Tables("收支记录").Sort = "发生日期 DESC"
+        Tables("收支记录").Sort = "发生日期 DESC"
     End Sub
 
     Public Sub CancelPreservation_Click(ByVal e As Foxtable.ControlEventArgs)
-        Dim row As Foxtable.Row = OO_00oOO.Tables("案件信息.保全信息").Current
+        Dim row As Foxtable.Row = Tables("案件信息.保全信息").Current
         row.Reject()
         e.Form.Close()
     End Sub
@@ -75,10 +75,10 @@ Partial Public Module UserCode
     Public Sub DeleteIncomeExpense_Click(ByVal e As Foxtable.ControlEventArgs)
         Dim result1 As DialogResult = MessageBox.Show("确定要删除当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If result1 = DialogResult.Yes Then
-            With OO_00oOO.Tables("收支记录")
+            With Tables("收支记录")
                 If Not .Current Is Nothing Then
                     .Current.Delete()
-                    OO_00oOO.Tables("收支记录").Save()
+                    Tables("收支记录").Save()
                 End If
             End With
         End If
@@ -90,8 +90,8 @@ Partial Public Module UserCode
         If e.Form.Controls("TextBox1").text = "" Then
             MessageBox.Show("律所名称必须输入!")
         Else
-            OO_00oOO.Tables("律所").Current.Save()
-            OO_00oOO.BaseMainForm.Text = "律之星律所管理单机版【" & OO_00oOO.Tables("律所").Rows(0).Item("律所名称") & "】"
+            Tables("律所").Current.Save()
+            BaseMainForm.Text = "律之星律所管理单机版【" & Tables("律所").Rows(0).Item("律所名称") & "】"
             MessageBox.Show("保存成功!")
             e.Form.Close()
         End If
@@ -100,7 +100,7 @@ Partial Public Module UserCode
 
     Public Sub CancelLawyer_Click(ByVal e As Foxtable.ControlEventArgs)
 
-        With OO_00oOO.Tables("律师信息")
+        With Tables("律师信息")
             If Not .Current Is Nothing Then
                 .Current.Reject()
             End If
@@ -110,16 +110,16 @@ Partial Public Module UserCode
     Public Sub AddLawyer_Click(ByVal e As Foxtable.ControlEventArgs)
 
 
-        With OO_00oOO.Tables("律师信息")
+        With Tables("律师信息")
             If .Current Is Nothing OrElse .Current.datarow.rowstate = Foxtable.DataRowState.Deleted Then
-                OO_00oOO.Tables("律师信息").AddNew()
+                Tables("律师信息").AddNew()
             End If
         End With
     End Sub
 
     Public Sub LastLawyer_Click(ByVal e As Foxtable.ControlEventArgs)
 
-        With OO_00oOO.Tables("律师信息")
+        With Tables("律师信息")
             If Not .Current Is Nothing AndAlso .Current.datarow.rowstate = Foxtable.DataRowState.Deleted Then
                 .Position = .Rows.Count - 1
             End If
@@ -127,7 +127,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub SaveLawyer_Click(ByVal e As Foxtable.ControlEventArgs)
-        With OO_00oOO.Tables("律师信息")
+        With Tables("律师信息")
             If Not .Current Is Nothing Then
                 If .Current("律师编号") = "" Then
                     MessageBox.Show("请输入律师编号,不允许重复!")
@@ -155,22 +155,22 @@ Partial Public Module UserCode
         d1 = e.Form.Controls("DateTimePicker1").value
         d2 = e.Form.Controls("DateTimePicker2").value
 
-        OO_00oOO.DataTables("发票记录").LoadFilter = "发票日期>=#" & d1 & "# and 发票日期<=#" & d2 & "#"
-        OO_00oOO.DataTables("发票记录").Load()
+        DataTables("发票记录").LoadFilter = "发票日期>=#" & d1 & "# and 发票日期<=#" & d2 & "#"
+        DataTables("发票记录").Load()
 
-        OO_00oOO.Tables("发票记录").Sort = "发票日期 DESC"
+        Tables("发票记录").Sort = "发票日期 DESC"
     End Sub
 
     Public Sub OpenRegistration_Click(ByVal e As Foxtable.ControlEventArgs)
 
 
-        OO_00oOO.Forms("软件注册").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("软件注册").Open(Integer.MaxValue, Integer.MaxValue)
     End Sub
 
     Public Sub AddCaseProgress_Click(ByVal e As Foxtable.ControlEventArgs)
 
 
-        OO_00oOO.Tables("案件信息.案件进展").AddNew()
+        Tables("案件信息.案件进展").AddNew()
     End Sub
 
     Public Sub FilterAdvisoryClients_TextChanged(ByVal e As Foxtable.ControlEventArgs)
@@ -179,12 +179,12 @@ Partial Public Module UserCode
         If s <> "" Then
             f = "单位名称 like '%" & s.Replace("'", "''") & "%'"
         End If
-        OO_00oOO.Tables("顾问单位").Filter = f
+        Tables("顾问单位").Filter = f
 
     End Sub
 
     Public Sub UserDataPermission_AfterLoad(ByVal e As Foxtable.FormEventArgs)
-        Dim tv As Foxtable.WinForm.TreeView = CType(OO_00oOO.Forms("用户管理").Controls("TreeView1"), Foxtable.WinForm.TreeView)
+        Dim tv As Foxtable.WinForm.TreeView = CType(Forms("用户管理").Controls("TreeView1"), Foxtable.WinForm.TreeView)
         Dim name As String = CType(tv.SelectedNode, Foxtable.CustomTreeNodeProperty).Text
         e.Form.Controls("Label1").text = "当前用户:  " & name
         e.Form.Controls("TextBox1").text = name
@@ -195,7 +195,7 @@ Partial Public Module UserCode
         Dim dt As Foxtable.DataTable = cmd.ExecuteReader()
         Dim tv01 As WinForm.TreeView = CType(e.Form.Controls("TreeView1"), WinForm.TreeView)
         tv01.BuildTree(dt, "Group|Name")
-        Dim dr As Foxtable.DataRow = OO_00oOO.DataTables("userdata").Find("UserName=" & "'" & name.Replace("'", "''") & "'")
+        Dim dr As Foxtable.DataRow = DataTables("userdata").Find("UserName=" & "'" & name.Replace("'", "''") & "'")
         If Not dr Is Nothing Then
             Dim qx As String = dr("dataqx")
             If qx <> "" Then
@@ -283,20 +283,20 @@ Partial Public Module UserCode
         d1 = e.Form.Controls("DateTimePicker1").value
         d2 = e.Form.Controls("DateTimePicker2").value
 
-        OO_00oOO.DataTables("收支记录").LoadFilter = "发生日期>=#" & d1 & "# and 发生日期<=#" & d2 & "#"
-        OO_00oOO.DataTables("收支记录").Load()
+        DataTables("收支记录").LoadFilter = "发生日期>=#" & d1 & "# and 发生日期<=#" & d2 & "#"
+        DataTables("收支记录").Load()
 
-        OO_00oOO.Tables("收支记录").Sort = "发生日期 DESC"
+        Tables("收支记录").Sort = "发生日期 DESC"
     End Sub
 
     Public Sub AddRegulationCategory_Click(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.Tables("法规库分类").AddNew()
+        Tables("法规库分类").AddNew()
     End Sub
 
     Public Sub OpenLawyerInfo_Click(ByVal e As Foxtable.ControlEventArgs)
 
-        OO_00oOO.Forms("律师信息").Open(Integer.MaxValue, Integer.MaxValue)
-        OO_00oOO.MainTable = OO_00oOO.Tables("律师信息")
+        Forms("律师信息").Open(Integer.MaxValue, Integer.MaxValue)
+        MainTable = Tables("律师信息")
     End Sub
 
     Public Sub DeleteConsultation_Click(ByVal e As Foxtable.ControlEventArgs)
@@ -304,10 +304,10 @@ Partial Public Module UserCode
 
         Dim result1 As DialogResult = MessageBox.Show("确定要删除当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If result1 = DialogResult.Yes Then
-            With OO_00oOO.Tables("咨询记录")
+            With Tables("咨询记录")
                 If Not .Current Is Nothing Then
                     .Current.Delete()
-                    OO_00oOO.Tables("咨询记录").Save()
+                    Tables("咨询记录").Save()
                 End If
             End With
         End If
@@ -315,8 +315,8 @@ Partial Public Module UserCode
 
     Public Sub CloseCaseRegulation_Click(ByVal e As Foxtable.ControlEventArgs)
 
-        If OO_00oOO.Tables("案件信息.案例法规库").Current("主题") = "" Then
-            Dim row As Foxtable.Row = OO_00oOO.Tables("案件信息.案例法规库").Current
+        If Tables("案件信息.案例法规库").Current("主题") = "" Then
+            Dim row As Foxtable.Row = Tables("案件信息.案例法规库").Current
             row.Reject()
         End If
         e.Form.Close()
@@ -332,10 +332,10 @@ Partial Public Module UserCode
         d1 = e.Form.Controls("DateTimePicker1").value
         d2 = e.Form.Controls("DateTimePicker2").value
 
-        OO_00oOO.DataTables("咨询记录").LoadFilter = "咨询时间>=#" & d1 & "# and 咨询时间<=#" & d2 & "#"
-        OO_00oOO.DataTables("咨询记录").Load()
+        DataTables("咨询记录").LoadFilter = "咨询时间>=#" & d1 & "# and 咨询时间<=#" & d2 & "#"
+        DataTables("咨询记录").Load()
 
-        OO_00oOO.Tables("咨询记录").Sort = "咨询时间 DESC"
+        Tables("咨询记录").Sort = "咨询时间 DESC"
     End Sub
 
     Public Sub RestoreBackup_Click(ByVal e As Foxtable.ControlEventArgs)
@@ -344,7 +344,7 @@ Partial Public Module UserCode
             Dim FolderBrowser As New System.Windows.Forms.FolderBrowserDialog
             FolderBrowser.Description = "选择备份文件存放的文件夹"
             If FolderBrowser.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                OO_00oOO.FileSys.CopyFile(Path.Combine(FolderBrowser.SelectedPath, "lawfirm.mdb"), OO_00oOO.ProjectPath & "lawfirm.mdb", True)
+                FileSys.CopyFile(Path.Combine(FolderBrowser.SelectedPath, "lawfirm.mdb"), ProjectPath & "lawfirm.mdb", True)
                 MessageBox.Show("还原完成!")
             End If
         End If
@@ -353,16 +353,16 @@ Partial Public Module UserCode
 
     Public Sub ClearReminders(ByVal e As Foxtable.FormEventArgs)
 
-        For Each r As Foxtable.Row In OO_00oOO.Tables("提醒").Rows.ToArray()
+        For Each r As Foxtable.Row In Tables("提醒").Rows.ToArray()
             r.Delete()
         Next
-        OO_00oOO.Tables("提醒").Save()
+        Tables("提醒").Save()
     End Sub
 
     Public Sub DeleteFirmAccount_Click(ByVal e As Foxtable.ControlEventArgs)
         Dim result1 As DialogResult = MessageBox.Show("确定要删除当前数据?", "提示", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If result1 = DialogResult.Yes Then
-            With OO_00oOO.Tables("律所账户")
+            With Tables("律所账户")
                 If Not .Current Is Nothing Then
                     If .Current.Item("账户余额") <> 0 Then
                         MessageBox.Show("账户余额不为0,不能删除!")
@@ -370,7 +370,7 @@ Partial Public Module UserCode
                     End If
                     .Current.Delete()
 
-                    OO_00oOO.DataTables("律所账户").Save()
+                    DataTables("律所账户").Save()
                 End If
             End With
         End If
@@ -378,7 +378,7 @@ Partial Public Module UserCode
 
     Public Sub DeleteTemplateDetail_Click(ByVal e As Foxtable.ControlEventArgs)
 
-        Dim row As Foxtable.Row = OO_00oOO.Tables("工作流程模板.模板明细").Current
+        Dim row As Foxtable.Row = Tables("工作流程模板.模板明细").Current
         If Not row Is Nothing Then
 
             row.Delete()
@@ -388,25 +388,25 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub AddTemplateDetail_Click(ByVal e As Foxtable.ControlEventArgs)
-        OO_00oOO.Tables("工作流程模板.模板明细").AddNew()
+        Tables("工作流程模板.模板明细").AddNew()
     End Sub
 
     Public Sub Login_AfterLoad(ByVal e As Foxtable.FormEventArgs)
 
-        e.Form.Controls("Label4").text = OO_00oOO.Tables("律所").Rows(0).Item("律所名称")
+        e.Form.Controls("Label4").text = Tables("律所").Rows(0).Item("律所名称")
         e.Form.Controls("UserName").text = ProjectConfig.GetConfigValue("user")
 
     End Sub
 
     Public Sub SaveRegulationCategories_Click(ByVal e As Foxtable.ControlEventArgs)
 
-        For Each r As Foxtable.DataRow In OO_00oOO.DataTables("法规库分类").DataRows
+        For Each r As Foxtable.DataRow In DataTables("法规库分类").DataRows
             If r("名称") = "" Then
                 MessageBox.Show("名称不允许为空!")
                 Exit Sub
             End If
         Next
-        OO_00oOO.DataTables("法规库分类").Save()
+        DataTables("法规库分类").Save()
         MessageBox.Show("保存成功!")
     End Sub
 
@@ -425,7 +425,7 @@ Partial Public Module UserCode
 
     Public Sub OpenCaseSelection_Click(ByVal e As Foxtable.ControlEventArgs)
 
-        OO_00oOO.Forms("案件选择").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("案件选择").Open(Integer.MaxValue, Integer.MaxValue)
 
     End Sub
 
