@@ -495,7 +495,7 @@ Partial Public Module UserCode
 
     Public Sub OpenFirmAccounts(ByVal e As ControlEventArgs) '开户行
 
-        Forms("律所账户").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("律所账户").Open()
 
     End Sub
 

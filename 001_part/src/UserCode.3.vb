@@ -164,7 +164,7 @@ Partial Public Module UserCode
 
     Sub OpenClientAdvisoryReport(ByVal e As Foxtable.ControlEventArgs)
 
-        Forms.Item("顾问报表").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms.Item("顾问报表").Open()
 
     End Sub
 
@@ -264,12 +264,12 @@ Partial Public Module UserCode
         If row.Item("主办律师") = "" Or row.IsNull("主办律师") Then
             MessageBox.Show("请先选择【主办律师】")
         Else
-            Forms("案号选择").Open(Integer.MaxValue, Integer.MaxValue)
+            Forms("案号选择").Open()
         End If
     End Sub
 
     Sub OpenPasswordRecovery(ByVal e As Foxtable.ControlEventArgs)
-        Forms("找回密码").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("找回密码").Open()
     End Sub
 
     Sub DeleteInvoice(ByVal e As Foxtable.ControlEventArgs)

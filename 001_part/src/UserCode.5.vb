@@ -66,7 +66,7 @@ Partial Public Module UserCode
 
     Public Sub FirstLawyer(ByVal e As Foxtable.ControlEventArgs)
         With Tables("律师信息")
-            If .Current IsNot Nothing AndAlso .Current.DataRow.RowState = 2 Then
+            If .Current IsNot Nothing AndAlso .Current.DataRow.RowState = Foxtable.DataRowState.Unchanged Then
                 .Position = 0 ' 设置第一行为当前行
             End If
         End With

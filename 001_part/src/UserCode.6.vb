@@ -240,7 +240,7 @@ Partial Public Module UserCode
 
     Public Sub AddWorkflowTemplate(ByVal e As Foxtable.ControlEventArgs)
         Foxtable.Tables("工作流程模板").AddNew()
-        Foxtable.Forms("模板编辑").Open(Int32.MaxValue, Int32.MaxValue)
+        Foxtable.Forms("模板编辑").Open()
     End Sub
 
     Public Sub AddMatterType(ByVal e As Foxtable.ControlEventArgs)
@@ -248,7 +248,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub OpenIncomeExpenseManagement(ByVal e As Foxtable.ControlEventArgs)
-        Foxtable.Forms("收支管理").Open(Int32.MaxValue, Int32.MaxValue)
+        Foxtable.Forms("收支管理").Open()
         Foxtable.MainTable = Foxtable.Tables("收支记录")
     End Sub
 
@@ -274,7 +274,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub OpenInvoiceCaseSelection(ByVal e As Foxtable.ControlEventArgs)
-        Foxtable.Forms("案件选择").Open(Int32.MaxValue, Int32.MaxValue)
+        Foxtable.Forms("案件选择").Open()
     End Sub
 
     Public Sub ChangeUser(ByVal e As Foxtable.ControlEventArgs)
@@ -339,7 +339,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub OpenUserLawyerSelection(ByVal e As Foxtable.ControlEventArgs)
-        Foxtable.Forms("律师选择").Open(Int32.MaxValue, Int32.MaxValue)
+        Foxtable.Forms("律师选择").Open()
     End Sub
 
     Public Sub SearchLawyers(ByVal e As Foxtable.ControlEventArgs)

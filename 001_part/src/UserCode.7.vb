@@ -98,7 +98,7 @@ Partial Public Module UserCode
 
     Public Sub OpenLawyerPersonalPage(ByVal e As Foxtable.ControlEventArgs)
         If Tables("律师信息").Current IsNot Nothing Then
-            Forms("律师个人页").Open(Integer.MaxValue, Integer.MaxValue)
+            Forms("律师个人页").Open()
         Else
             MessageBox.Show("请选择一位律师")
         End If
@@ -158,7 +158,7 @@ Partial Public Module UserCode
         If tnode IsNot Nothing Then
             '判断选节点等级
             If t.SelectedNode.Level > 0 Then
-                Forms("数据权限").Open(Integer.MaxValue, Integer.MaxValue)
+                Forms("数据权限").Open()
             End If
         Else
             MessageBox.Show("请选择用户!")
@@ -185,7 +185,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub OpenLawyerManagement(ByVal e As Foxtable.ControlEventArgs)
-        Forms("律师信息").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("律师信息").Open()
         MainTable = Tables("律师信息")
     End Sub
 
@@ -205,7 +205,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub OpenLeadLawyerSelection(ByVal e As Foxtable.ControlEventArgs)
-        Forms("律师选择").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("律师选择").Open()
     End Sub
 
     Public Sub DeleteContactLog(ByVal e As Foxtable.ControlEventArgs)
@@ -405,7 +405,7 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub OpenTemplateEditor(ByVal e As Foxtable.ControlEventArgs)
-        Forms("模板编辑").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("模板编辑").Open()
     End Sub
 
     Public Sub LockProcessedAccountEntry(ByVal e As Foxtable.FormEventArgs)

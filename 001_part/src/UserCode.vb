@@ -11,7 +11,7 @@ Partial Public Module UserCode
     Public Sub OpenServerSettings_Click(ByVal e As Foxtable.ControlEventArgs)
 
 
-        Forms("服务器设置").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("服务器设置").Open()
     End Sub
 
     Public Sub CloseForm_Click(ByVal e As Foxtable.ControlEventArgs)
@@ -164,7 +164,7 @@ Partial Public Module UserCode
     Public Sub OpenRegistration_Click(ByVal e As Foxtable.ControlEventArgs)
 
 
-        Forms("软件注册").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("软件注册").Open()
     End Sub
 
     Public Sub AddCaseProgress_Click(ByVal e As Foxtable.ControlEventArgs)
@@ -295,7 +295,7 @@ Partial Public Module UserCode
 
     Public Sub OpenLawyerInfo_Click(ByVal e As Foxtable.ControlEventArgs)
 
-        Forms("律师信息").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("律师信息").Open()
         MainTable = Tables("律师信息")
     End Sub
 
@@ -425,7 +425,7 @@ Partial Public Module UserCode
 
     Public Sub OpenCaseSelection_Click(ByVal e As Foxtable.ControlEventArgs)
 
-        Forms("案件选择").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("案件选择").Open()
 
     End Sub
 

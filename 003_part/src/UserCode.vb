@@ -13,7 +13,7 @@ Public Module UserCode
     Public Sub DoubleClick(ByVal e As Foxtable.RowColEventArgs)
         ' Cancel the grid's own double-click action so only the detail form opens.
         e.Cancel = True
-        Forms("案件详情").Open(Integer.MaxValue, Integer.MaxValue)
+        Forms("案件详情").Open()
     End Sub
 
     '禁止编辑

@@ -154,7 +154,7 @@ Namespace Foxtable
         End Property
 
         ' Shows the form (as a dialog where the definition says so); its AfterLoad runs as it loads.
-        Public Sub Open(Optional x As Integer = 0, Optional y As Integer = 0)
+        Public Sub Open()
             If Opened Then Window.Activate() : Return
             If Window Is Nothing Then Build()
             Dim d = Def
