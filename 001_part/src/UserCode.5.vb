@@ -90,7 +90,7 @@ Partial Public Module UserCode
 
     Public Sub InitCauseFilterTree(ByVal e As Foxtable.FormEventArgs)
         Dim t As Foxtable.WinForm.TreeView
-        t = CType(e.Form.Controls("TreeView1"), Foxtable.WinForm.TreeView)
+        t = e.Form.Controls("TreeView1")
 
         t.BuildTree("案由分类", "一级|二级|三级|四级", "", "")
 

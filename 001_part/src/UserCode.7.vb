@@ -53,7 +53,7 @@ Partial Public Module UserCode
         '控件键盘按键事件代码写在此处,请不要修改或删除本行文字!
 
         '在窗体内为按文本框中的【当事人】筛选【案件信息】
-        If CType(e, System.Windows.Forms.KeyEventArgs).KeyCode = Keys.Enter Then
+        If e.KeyCode = Keys.Enter Then
             Tables("案件选择_Table1").Filter = "当事人 like '%" & CStr(e.Form.Controls("TextBox1").text).Replace("'", "''") & "%'"
         End If
 
@@ -131,7 +131,7 @@ Partial Public Module UserCode
         '案例法规库按分类进行筛选
         Dim Filter As String
         Dim Row As Foxtable.DataRow = e.Node.DataRow
-        If CType(e.Node, Foxtable.CustomTreeNodeProperty).Text <> "显示所有行" Then
+        If e.Node.Text <> "显示所有行" Then
             Select Case e.Node.Level
                 Case 0
                     '顶级

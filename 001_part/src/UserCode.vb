@@ -184,8 +184,8 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub UserDataPermission_AfterLoad(ByVal e As Foxtable.FormEventArgs)
-        Dim tv As Foxtable.WinForm.TreeView = CType(Forms("用户管理").Controls("TreeView1"), Foxtable.WinForm.TreeView)
-        Dim name As String = CType(tv.SelectedNode, Foxtable.CustomTreeNodeProperty).Text
+        Dim tv As Foxtable.WinForm.TreeView = Forms("用户管理").Controls("TreeView1")
+        Dim name As String = tv.SelectedNode.Text
         e.Form.Controls("Label1").text = "当前用户:  " & name
         e.Form.Controls("TextBox1").text = name
 
@@ -193,7 +193,7 @@ Partial Public Module UserCode
         cmd.ConnectionName = "sqldb"
         cmd.CommandText = "SELECT  * From {Users}"
         Dim dt As Foxtable.DataTable = cmd.ExecuteReader()
-        Dim tv01 As WinForm.TreeView = CType(e.Form.Controls("TreeView1"), WinForm.TreeView)
+        Dim tv01 As WinForm.TreeView = e.Form.Controls("TreeView1")
         tv01.BuildTree(dt, "Group|Name")
         Dim dr As Foxtable.DataRow = DataTables("userdata").Find("UserName=" & "'" & name.Replace("'", "''") & "'")
         If Not dr Is Nothing Then
@@ -202,18 +202,18 @@ Partial Public Module UserCode
                 Dim ns As New List(Of String)
                 ns.AddRange(qx.Split("|"c))
                 For Each nd As WinForm.TreeNode In tv01.AllNodes
-                    CType(nd, Foxtable.CustomTreeNodeProperty).Checked = ns.Contains(CType(nd, Foxtable.CustomTreeNodeProperty).Name)
+                    nd.Checked = ns.Contains(nd.Name)
                 Next
                 tv01.ExpandAll()
             Else
                 For Each nd As WinForm.TreeNode In tv01.AllNodes
-                    CType(nd, Foxtable.CustomTreeNodeProperty).Checked = False
+                    nd.Checked = False
                 Next
                 tv01.ExpandAll()
             End If
         Else
             For Each nd As WinForm.TreeNode In tv01.AllNodes
-                CType(nd, Foxtable.CustomTreeNodeProperty).Checked = False
+                nd.Checked = False
             Next
             tv01.ExpandAll()
         End If
@@ -438,7 +438,7 @@ Partial Public Module UserCode
         cmd.ConnectionName = "sqldb"
         cmd.CommandText = "SELECT  * From {Users}"
         Dim dt As Foxtable.DataTable = cmd.ExecuteReader()
-        Dim tv01 As WinForm.TreeView = CType(e.Form.Controls("TreeView1"), WinForm.TreeView)
+        Dim tv01 As WinForm.TreeView = e.Form.Controls("TreeView1")
         tv01.BuildTree(dt, "Group|Name")
     End Sub
 

@@ -16,10 +16,6 @@ Namespace Foxtable
         South
     End Enum
 
-    Public Class CustomTreeNodeProperty
-        Inherits SWF.TreeNode
-    End Class
-
 End Namespace
 
 Namespace Foxtable.WinForm
@@ -165,7 +161,7 @@ Namespace Foxtable.WinForm
     End Class
 
     Public Class TreeNode
-        Inherits CustomTreeNodeProperty
+        Inherits SWF.TreeNode
         Public DataRow As Foxtable.DataRow
         Friend Sub New(text As String)
             Me.Text = text : Name = text
