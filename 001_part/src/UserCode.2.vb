@@ -1,8 +1,5 @@
 Option Compare Text
 Imports Foxtable
-Imports Foxtable.Database
-Imports Foxtable.Database.DbType
-Imports 律师事务所管理系统单机版.Public
 Imports Foxtable.WinForm
 Imports System.Data.SqlClient
 

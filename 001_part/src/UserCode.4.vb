@@ -2,12 +2,9 @@ Option Compare Text
 Imports Microsoft.VisualBasic
 Imports System
 Imports System.Data
-Imports System.Web.HttpUtility
 Imports System.Data.SqlTypes
 Imports System.Text.RegularExpressions
 Imports Foxtable
-Imports Foxtable.Extensions
-Imports SystemSQL
 Imports System.Windows.Forms
 
 Partial Public Module UserCode

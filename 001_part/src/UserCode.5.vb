@@ -1,7 +1,6 @@
 Option Compare Text
 Imports Foxtable
 Imports System.Windows.Forms
-Imports Foxtable.Lib
 Partial Public Module UserCode
 
 

@@ -1,7 +1,6 @@
 Option Compare Text
 Imports System.Drawing.Color
 Imports Foxtable
-Imports Foxtable.Event
 Imports System.Security.Cryptography
 Imports System.IO.Compression
 Imports System.Text.Encoding

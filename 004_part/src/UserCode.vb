@@ -1,7 +1,5 @@
 Option Compare Text
 Imports Foxtable
-Imports Foxtable.Events
-Imports Foxtable.Commands
 '注意:一般工程不要使用Form等控件类,而应用DataGrid,CellButton等等表格内的控件
 '而且窗体也不要使用New来生成新的对象,因为这样程序状态容易失控,可达不到想要的效果
 '可用右键菜单的设置窗体命令生成或得到窗体及打开窗体

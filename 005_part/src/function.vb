@@ -4,14 +4,6 @@ Imports Microsoft.VisualBasic
 Imports System.Xml.XPath
 Imports System.Data.OleDb
 Imports Foxtable
-Imports Foxtable.Web
-Imports Foxtable.Web.UI
-Imports Foxtable.Web.UI.Controls
-Imports Foxtable.Web.Barcoding
-Imports Foxtable.Controls
-Imports Foxtable.Utilities
-Imports Foxtable.Barcoding
-Imports 律师事务所管理系统单机版.Public
 
 Public Module UserCode
     Function UpgradeSchema(ByVal Args() As Object)
