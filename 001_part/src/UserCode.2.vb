@@ -310,9 +310,6 @@ Partial Public Module UserCode
 #Region "树视图选中"
     Public Sub SelectGroupPermissionNode(ByVal e As Foxtable.TreeViewEventArgs) '节点选择后
 
-        Dim tm As TreeView = e.Form.Controls("TreeView1")
-        Dim nodem As TreeNode
-        nodem = tm.SelectedNode
         ' Selecting a node unchecks its parent and checks only its direct children. Grandchildren
         ' are left as they were.
         If e.Node.ParentNode IsNot Nothing Then

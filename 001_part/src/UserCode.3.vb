@@ -169,11 +169,7 @@ Partial Public Module UserCode
     End Sub
 
     Sub SelectUserDataNode(ByVal e As Foxtable.TreeViewEventArgs)
-        Dim Tree As Foxtable.WinForm.TreeView
-        Dim Node, Node2 As Foxtable.WinForm.TreeNode
-
-        Tree = e.Form.Controls("TreeView1")
-        Node = Tree.SelectedNode
+        Dim Node2 As Foxtable.WinForm.TreeNode
 
         If Not e.Node.ParentNode Is Nothing Then
             e.Node.ParentNode.Checked = False

@@ -349,25 +349,25 @@ Partial Public Module UserCode
     End Sub
 
     Public Sub FilterCases(ByVal e As Foxtable.ControlEventArgs)
-        Dim anpc As String
-        Dim anpm As String
+        Dim caseName As String
+        Dim caseNo As String
         Dim ayear As String = e.Form.Controls("ComboBox1").text
 
-        Dim yy As String = e.Form.Controls("DropBox1").text
-        Dim bglxt As String = e.Form.Controls("ComboBox2").text
+        Dim cause As String = e.Form.Controls("DropBox1").text
+        Dim caseStatus As String = e.Form.Controls("ComboBox2").text
         Dim filter As String
 
-        anpc = e.Form.Controls("TextBox11").text
-        anpm = e.Form.Controls("TextBox14").text
+        caseName = e.Form.Controls("TextBox11").text
+        caseNo = e.Form.Controls("TextBox14").text
 
-        If anpc <> "" Then
+        If caseName <> "" Then
             ' Doubling single quotes keeps the typed text inside the quoted literal, so a name
             ' containing ' cannot end the string early.
-            filter = filter + "and [案件名称] Like '%" + anpc.Replace("'", "''") + "%' "
+            filter = filter + "and [案件名称] Like '%" + caseName.Replace("'", "''") + "%' "
         End If
 
-        If anpm <> "" Then
-            filter = filter + "and [案号] Like '%" + anpm.Replace("'", "''") + "%' "
+        If caseNo <> "" Then
+            filter = filter + "and [案号] Like '%" + caseNo.Replace("'", "''") + "%' "
         End If
 
         If ayear <> "" Then
@@ -379,12 +379,12 @@ Partial Public Module UserCode
             filter = filter + "and 受理日期 >= '" & startdate & "' And 受理日期 <= '" & enddate & "' "
         End If
 
-        If yy <> "" Then
-            filter = filter + "and [案由分类] Like '%" + yy.Replace("'", "''") + "%' "
+        If cause <> "" Then
+            filter = filter + "and [案由分类] Like '%" + cause.Replace("'", "''") + "%' "
         End If
 
-        If bglxt <> "" Then
-            filter = filter + "and [扩展1] Like '%" + bglxt.Replace("'", "''") + "%' "
+        If caseStatus <> "" Then
+            filter = filter + "and [扩展1] Like '%" + caseStatus.Replace("'", "''") + "%' "
         End If
 
         If filter <> "" Then
