@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-' Issue 6: cases, lists, law library, workflow templates.
+' Cases, lists, law library, workflow templates.
 Public Class Cases
     Public Sub New()
         Ui.NewProject()
