@@ -1,5 +1,6 @@
 Option Compare Text
 Imports Foxtable
+Imports 律师事务所管理系统单机版.Public
 Imports Foxtable.WinForm
 Imports System.Data.SqlClient
 

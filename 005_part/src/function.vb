@@ -4,6 +4,7 @@ Imports Microsoft.VisualBasic
 Imports System.Xml.XPath
 Imports System.Data.OleDb
 Imports Foxtable
+Imports 律师事务所管理系统单机版.Public
 
 Public Module UserCode
     Function UpgradeSchema(ByVal Args() As Object)
